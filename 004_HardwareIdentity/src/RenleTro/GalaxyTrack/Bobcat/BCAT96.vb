@@ -85,6 +85,8 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         ''' </summary>
         Public Enum FilterValues As Byte
             SingleItem = 0
+            ''' <summary>All others: the filter the program writes (AFI 8).</summary>
+            Other = 0
             Grouping = 1
             Pallet = 2
             _Reserved_3 = 3
@@ -537,6 +539,23 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         End Function
 #End Region
 
+
+        ''' <summary>Initializes a <see cref="BCAT96"/> with the given filter and EXP number; the other
+        ''' fields start at zero and are set through their properties.</summary>
+        Public Sub New(ByVal FilterValue As FilterValues, ByVal EXPNumber As ULong)
+            Me.New(FilterValueToGen2PC(FilterValue), EPCEncoding.CreateEPCDataArray(Functions.WordsForNumBits(NumBits)))
+            Me.EXPNumber = EXPNumber
+        End Sub
+
+        ''' <summary>Initializes a <see cref="BCAT96"/> from all its fields (loop count first, EXP number last).</summary>
+        Public Sub New(ByVal FilterValue As FilterValues, ByVal MogulLoopCount As ULong, ByVal MaxMogulTime As ULong, ByVal MinMogulTime As ULong, ByVal MaxRCTime As ULong, ByVal MinRCTime As ULong, ByVal EXPNumber As ULong)
+            Me.New(FilterValue, EXPNumber)
+            Me.MogulLoopCount = MogulLoopCount
+            Me.MaxMogulTime = MaxMogulTime
+            Me.MinMogulTime = MinMogulTime
+            Me.MaxRCTime = MaxRCTime
+            Me.MinRCTime = MinRCTime
+        End Sub
 
         ''' <summary>Initializes an <see cref="BCAT96"/>-class instance.</summary>
         ''' <remarks>This constructor is typically invoked through the <see cref="BCAT96Factory"/>
