@@ -126,6 +126,13 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
     Public Delegate Sub StatusChangeDelegate(ByVal sender As M5eControl, ByVal Status As CtrlState)
     Public Delegate Sub WriteDataResponseDelegate(ByVal sender As M5eControl, ByVal Status As Boolean, ByVal DataWritten As UShort(), ByVal FailedMsg As String)
 
+    Public Sub New()
+        mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
+        mEventQueue = New Utility.BlockingQueue(Of CtrlEvent)
+        mProcessTimeOutTimer = New Threading.Timer(AddressOf ProcessTimeOutElapsed, Nothing, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+        BaudRateList = New List(Of UInteger)({115200UI, 57600UI, 38400UI, 19200UI, 9600UI})
+    End Sub
+
     ''' <summary>
     ''' Returns the m5e's name
     ''' </summary>
