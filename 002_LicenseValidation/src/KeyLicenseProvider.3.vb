@@ -69,7 +69,7 @@ Partial Friend Class KeyLicenseProvider
                 ' - 128 = 8.
                 Dim signature() As Byte = binReader.ReadBytes(CInt(memStream.Length - 4 - publicKey.Length))
                 binReader.Close()
-                If KeyLicenseProvider.VerifySignature(LicenseSettings.CachedKeys, signature, publicKey) Then
+                If KeyLicenseProvider.VerifyData(LicenseSettings.CachedKeys, signature, publicKey) Then
                     Return True
                 End If
                 Return False

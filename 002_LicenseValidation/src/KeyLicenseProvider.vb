@@ -1,9 +1,9 @@
 Partial Friend Class KeyLicenseProvider
 	Inherits System.ComponentModel.LicenseProvider
 
-	Friend Shared [SyncLock] As Object
+	Friend Shared [SyncLock] As Object = New Object()
 
-	Friend Shared KeyPrefix As String
+	Friend Shared KeyPrefix As String = ""
 
 	Private Shared _licenseKey As String
 
