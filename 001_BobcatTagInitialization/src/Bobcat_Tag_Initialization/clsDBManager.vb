@@ -16,7 +16,8 @@ Public Class clsDBManager
 
     Private Shared mConnection As SqlCeConnection
     Public Shared mConnectionString As String
-    Private Shared mDBDirectory As String
+    Private Shared mDBDirectory As String = GetAppDataFolder()
+    Private Shared ReadOnly cSDBNAME As String = Path.Combine(mDBDirectory, cSDBFILENAME)
     ''' <summary>
     ''' When no version is recorded, the file at this path is copied aside and deleted before a
     ''' fresh database is created.
@@ -45,9 +46,9 @@ Public Class clsDBManager
     ''' Failures here are only logged as warnings, so the caller still gets an object even when the
     ''' version check or database creation did not finish.
     ''' </summary>
-    Public Sub New(ByVal pConnectionString As String)
+    Public Sub New(Optional ByVal pConnectionString As String = Nothing)
         Try
-            mConnectionString = pConnectionString
+            mConnectionString = If(pConnectionString, "Data Source=" & cSDBNAME)
             mConnection = New SqlCeConnection(mConnectionString)
             mConnection = New SqlCeConnection(mConnectionString)
             ' CheckDBVersion reads the first line of this file as the stored database version.
@@ -233,12 +234,27 @@ Public Class clsDBManager
 
 #Region "DBFields for Tables"
 
+    ' Parameter names of the EXPNumbers columns.
+    Public Class TAG_ID
+        Public Const clsName As String = "@ExpNumber"
+    End Class
+
+    Public Class TIMESTAMP
+        Public Const clsName As String = "@TimeStamp"
+    End Class
+
     ''' <summary>
     ''' Each method opens the shared connection if it is closed and closes it before returning, so
     ''' no call leaves it open.
     ''' </summary>
     Public Class EXPNumbers
         Public Const clsName As String = "EXPNumbers"
+
+        Private Const SELECTNUMEXPNUMBER As String = "SELECT COUNT(*) FROM EXPNumbers WHERE ExpNumber = " & TAG_ID.clsName
+        Private Const SELECTLASTEXPNUMBER As String = "SELECT ExpNumber FROM EXPNumbers WHERE TimeStamp = (SELECT MAX(TimeStamp) FROM EXPNumbers)"
+        Private Const INSERTEXPNUMBER As String = "INSERT INTO EXPNumbers (ExpNumber, TimeStamp) VALUES (" & TAG_ID.clsName & ", " & TIMESTAMP.clsName & ")"
+        Private Const UPDATEEXPNUMBER As String = "UPDATE EXPNumbers SET TimeStamp = " & TIMESTAMP.clsName & " WHERE ExpNumber = " & TAG_ID.clsName
+        Private Const DELETEEXPNUMBER As String = "DELETE FROM EXPNumbers WHERE TimeStamp < " & TIMESTAMP.clsName
 
         Public Shared Function Exists(ExpNbr As String) As Boolean
 
