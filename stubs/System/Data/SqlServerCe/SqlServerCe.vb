@@ -108,6 +108,11 @@ Namespace System.Data.SqlServerCe
             Me.Connection = connection
         End Sub
 
+        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+            If disposing Then mInner.Dispose()
+            MyBase.Dispose(disposing)
+        End Sub
+
         Public Overrides Property CommandText As String
             Get
                 Return mCommandText
@@ -216,11 +221,6 @@ Namespace System.Data.SqlServerCe
 
         Public Overrides Sub Cancel()
             mInner.Cancel()
-        End Sub
-
-        Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            If disposing Then mInner.Dispose()
-            MyBase.Dispose(disposing)
         End Sub
 
     End Class
