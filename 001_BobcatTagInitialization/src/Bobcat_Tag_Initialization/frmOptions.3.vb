@@ -161,42 +161,42 @@ Partial Public Class frmOptions
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
                     ' Setting SelectedTab directly leaves lblOptionName and _lastSelectedTab
                     ' unchanged.
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtSMTPServerName.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtSMTPort) Then
                     BigMessageBox.Show("You have to enter a valid SMTP Server Port Value.",
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtSMTPort.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtEmailUserId) Then
                     BigMessageBox.Show("You have to enter a valid User Id.",
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtEmailUserId.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtEmailPassword) Then
                     BigMessageBox.Show("You have to enter a valid Password.",
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtEmailPassword.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtFromAddress) Then
                     BigMessageBox.Show("You have to enter a valid From Address.",
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtFromAddress.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtToAddress) Then
                     BigMessageBox.Show("You have to enter a valid To Address.",
                                        "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
-                    tbcPanels.SelectedTab = tbcPanels.TabPages("tpEmailNotification")
+                    tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtToAddress.Select()
                     Return False
                 End If
@@ -229,9 +229,9 @@ Partial Public Class frmOptions
         Try
             If btn Is Nothing Then Return
             ' Menu buttons and pages are paired by name: the three-letter "btn" prefix is swapped
-            ' for "tp". For example, btnRG900RFID gives tpRG900RFID. A name shorter than three
+            ' for "tab". For example, btnRG900RFID gives tabRG900RFID. A name shorter than three
             ' characters throws and is logged.
-            Dim tabPage As TabPage = TryCast(Me.FindControlByName(tbcPanels, "tp" & btn.Name.Substring(3)), TabPage)
+            Dim tabPage As TabPage = TryCast(Me.FindControlByName(tbcPanels, "tab" & btn.Name.Substring(3)), TabPage)
             Me.ActivateTab(tabPage, btn)
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Errors, "SelectTab", Me.Text, ex.Message & vbCrLf & ex.ToString)
@@ -396,6 +396,27 @@ Partial Public Class frmOptions
 
     Private Sub HandleNoOp(ByVal sender As Object, ByVal e As EventArgs) _
       Handles txtSQLConnectionString.GotFocus, txtStationName.GotFocus, txtNewPassword1.GotFocus, txtNewPassword2.GotFocus, txtCurrentPassword.GotFocus, txtRFIDPower.GotFocus, txtSpeedwayIPAddressValue.GotFocus
+    End Sub
+
+    Private Sub OnFolderBrowseClick(sender As Object, e As EventArgs) Handles btnFDB.Click
+        Try
+            ' A cancelled dialog leaves the location as it was.
+            If Me.FBDItemFile.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                Me.txtFileLocation.Text = Me.FBDItemFile.SelectedPath
+            End If
+        Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Errors, "OnFolderBrowseClick", Me.Text, ex.Message & vbCrLf & ex.ToString)
+        End Try
+    End Sub
+
+    Private Sub OnOpenFileClick(sender As Object, e As EventArgs) Handles btnOFD.Click
+        Try
+            If Me.ofdItemNumbers.ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+                Me.txtFileLocation.Text = Me.ofdItemNumbers.FileName
+            End If
+        Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Errors, "OnOpenFileClick", Me.Text, ex.Message & vbCrLf & ex.ToString)
+        End Try
     End Sub
 
     Private Sub UpdateCheckBoxImage(ByVal sender As System.Object, ByVal e As System.EventArgs) _
