@@ -61,7 +61,7 @@ Public Class clsIntelliLockLicense
         Try
             ' The key depends on this fixed choice of hardware components, so changing any flag
             ' produces a different key.
-            mValidationCode = HardwareID.Create(True, True, True, False, True, False)
+            mValidationCode = HardwareID.GetHardwareId(True, True, True, False, True, False)
 
             rtn = mValidationCode
         Catch ex As Exception

@@ -6,7 +6,7 @@ Imports DevExpress.Data.Helpers
 Imports System.Text
 Imports System.Security.Cryptography
 Namespace HardwareIdentity
-    Partial Friend Class HardwareInfoProvider
+    Partial Friend Class ActivationLicenseProvider
         Inherits System.ComponentModel.LicenseProvider
 
         Partial Friend Class SerializationKeys
@@ -347,7 +347,7 @@ Namespace HardwareIdentity
             ''' <summary>
             ''' Shared, so there is one value for all instances in the process.
             ''' </summary>
-            Friend Shared CachedKey As LicenseStore
+            Friend Shared CachedKey As Licensing.ActivationLicenseProvider.LicenseKeySet
 
             ''' <summary>
             ''' Buffer layout: a 4-byte little-endian length N, then N bytes read as Key, then
@@ -367,8 +367,8 @@ Namespace HardwareIdentity
                     Dim Cipher() As Byte = br.ReadBytes(ms.Length - 4 - Key.Length)
                     br.Close()
 
-                    Dim publicKey As LicenseStore = HardwareInfoProvider.CreateKeyFromXml("", 2048)
-                    If (HardwareInfoProvider.VerifySignature(publicKey, Cipher, Key) = True) Then
+                    Dim publicKey As Licensing.ActivationLicenseProvider.LicenseKeySet = Licensing.ActivationLicenseProvider.CreateVerifier("", 2048)
+                    If (Licensing.ActivationLicenseProvider.VerifySignature(publicKey, Cipher, Key) = True) Then
                         Return True
                     End If
                     Return False

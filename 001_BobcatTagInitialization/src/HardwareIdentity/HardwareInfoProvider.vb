@@ -4,12 +4,13 @@ Imports Microsoft.Win32
 Imports System.Text
 
 Namespace HardwareIdentity
-Partial Friend Class HardwareInfoProvider
+Partial Friend Class ActivationLicenseProvider
     Inherits LicenseProvider
-    Friend Shared EntropyKey As Byte()
-    Friend Shared EntropySalt As Byte()
-    Friend Shared DefaultProductName As String
-    Friend Shared SecondaryProductName As String
+    ' Key and IV of the stored records (placeholders).
+    Friend Shared EntropyKey As Byte() = New Byte(31) {}
+    Friend Shared EntropySalt As Byte() = New Byte(15) {}
+    Friend Shared DefaultProductName As String = System.Windows.Forms.Application.ProductName
+    Friend Shared SecondaryProductName As String = GetType(ActivationLicenseProvider).Assembly.GetName().Name
 
 
     Friend Shared Function ValidateSegments(tolerance As Integer, keyHolder As EmbeddedKeyHolder, ByRef segment2Match As Boolean, ByRef segment3Match As Boolean, ByRef segment4Match As Boolean, ByRef segment5Match As Boolean, ByRef segment1Match As Boolean, ByRef segment6Match As Boolean) As Boolean
@@ -21,7 +22,7 @@ Partial Friend Class HardwareInfoProvider
         segment6Match = False
 
         Dim hardwareKey As String
-        hardwareKey = BuildHardwareKey(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
+        hardwareKey = Licensing.ActivationLicenseProvider.BuildFingerprint(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
         ' The key is six 4-character segments at offsets 0, 5, 10, 15, 20 and 25 with one
         ' separator between each, so 29 characters in all. DefaultKeyName must be at least that
         ' long or Substring throws, and nothing here catches it.
@@ -57,13 +58,13 @@ Partial Friend Class HardwareInfoProvider
             If keyHolder.DefaultKeyName.Substring(15, 4) = hardwareKey.Substring(15, 4) Then segment4Match = True
             If keyHolder.AllowExport = True Then
                 If keyHolder.DefaultKeyName.Substring(20, 4) <> hardwareKey.Substring(20, 4) Then
-                    If IsDeviceHashKnown(keyHolder.DefaultKeyName.Substring(20, 4)) = False Then mismatches += 1
+                    If IsCpuHashKnown(keyHolder.DefaultKeyName.Substring(20, 4)) = False Then mismatches += 1
                 End If
             End If
             If keyHolder.DefaultKeyName.Substring(20, 4) = hardwareKey.Substring(20, 4) Then
                 segment5Match = True
             Else
-                If IsDeviceHashKnown(keyHolder.DefaultKeyName.Substring(20, 4)) = True Then segment5Match = True
+                If IsCpuHashKnown(keyHolder.DefaultKeyName.Substring(20, 4)) = True Then segment5Match = True
             End If
             If keyHolder.IsDemo = True Then
                 If keyHolder.DefaultKeyName.Substring(25, 4) <> hardwareKey.Substring(25, 4) Then mismatches += 1
@@ -73,7 +74,7 @@ Partial Friend Class HardwareInfoProvider
             ' GraceDays. Their passes recount mismatches but never touch the segment flags or the
             ' known-hash checks.
             If (keyHolder.GraceDays - mismatches) < 0 Then
-                hardwareKey = BuildHardwareKeyLegacy(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
+                hardwareKey = Licensing.ActivationLicenseProvider.BuildFingerprint(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
                 ' If the fallback key is not 29 characters, mismatches keeps the count from the
                 ' previous pass.
                 If hardwareKey.Length = 29 Then
@@ -98,7 +99,7 @@ Partial Friend Class HardwareInfoProvider
                     End If
                 End If
                 If (keyHolder.GraceDays - mismatches) < 0 Then
-                    hardwareKey = BuildHardwareKeyAlternate(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
+                    hardwareKey = Licensing.ActivationLicenseProvider.BuildFingerprint(keyHolder.IsTampered, keyHolder.UseSecureStore, keyHolder.AllowEdit, keyHolder.AllowExport, keyHolder.ShowNotice, keyHolder.IsDemo, True)
                     If hardwareKey.Length = 29 Then
                         mismatches = 0
                         If keyHolder.ShowNotice = True Then
@@ -121,7 +122,7 @@ Partial Friend Class HardwareInfoProvider
                         End If
                     End If
                     If (keyHolder.GraceDays - mismatches) < 0 Then
-                        hardwareKey = GetOverrideKey()
+                        hardwareKey = Licensing.ActivationLicenseProvider.RefreshLicenseCode()
                         ' The override key counts only as a whole-string match, and only when it
                         ' differs from the lookup value. In that case the mismatch count drops to
                         ' zero.
@@ -146,14 +147,14 @@ Partial Friend Class HardwareInfoProvider
     End Function
 
 
-    Friend Shared Sub LoadFromRegistry(ByRef license As LicenseData, basePath As String, includeSecondary As Boolean)
+    Friend Shared Sub LoadFromRegistry(ByRef license As UsageRecord, basePath As String, includeSecondary As Boolean)
         ' The secondary product is read first. Because a later load replaces the current one only
         ' when its UlongValue is strictly greater, the secondary copy wins ties here.
         If includeSecondary Then ReadRegistryLicense(license, basePath, SecondaryProductName)
         ReadRegistryLicense(license, basePath, DefaultProductName)
     End Sub
 
-    Friend Shared Sub ReadRegistryLicense(ByRef license As LicenseData, basePath As String, productName As String)
+    Friend Shared Sub ReadRegistryLicense(ByRef license As UsageRecord, basePath As String, productName As String)
         Try
             Dim primaryPath As String
             primaryPath = SerializationKeys.ConfigString01
@@ -177,8 +178,8 @@ Partial Friend Class HardwareInfoProvider
                 licenseKey = rootKey.OpenSubKey(basePath + subKeyName, False)
             End If
             If licenseKey IsNot Nothing Then
-                Dim loaded As LicenseData
-                loaded = New LicenseData
+                Dim loaded As UsageRecord
+                loaded = New UsageRecord
                 loaded.DecryptAndLoad(CStr(licenseKey.GetValue(ResourceHolder.LookupTable.GetString(18946))), EntropyKey, EntropySalt)
                 ' Merge rule used by every loader: take the first license found, then replace it
                 ' only with one whose UlongValue is strictly higher.
@@ -189,7 +190,7 @@ Partial Friend Class HardwareInfoProvider
         End Try
     End Sub
 
-    Friend Shared Sub LoadFromDrives(ByRef license As LicenseData, ownerType As System.Type, productName As String)
+    Friend Shared Sub LoadFromDrives(ByRef license As UsageRecord, ownerType As System.Type, productName As String)
         Dim name As String
         name = DefaultProductName
         If productName IsNot Nothing AndAlso productName.Length > 0 Then
@@ -200,10 +201,10 @@ Partial Friend Class HardwareInfoProvider
             ' The stream is read from the directory of the owner's assembly, and only when that
             ' path is non-empty and names an existing file.
             If ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString().Length > 0 AndAlso System.IO.File.Exists(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()) Then
-                Dim loaded As LicenseData
-                loaded = New LicenseData
+                Dim loaded As UsageRecord
+                loaded = New UsageRecord
                 Dim streamText As String
-                streamText = ReadAlternateStreamSafe(IO.Path.GetDirectoryName(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()), name)
+                streamText = ReadStreamText(IO.Path.GetDirectoryName(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()), name)
                 If streamText IsNot Nothing AndAlso streamText.Length > 0 Then
                     loaded.DecryptAndLoad(streamText, EntropyKey, EntropySalt)
                     If license Is Nothing Then license = loaded
@@ -243,7 +244,7 @@ Partial Friend Class HardwareInfoProvider
         End Try
     End Sub
 
-    Private Shared Sub ScanDirectoryForLicense(rootPath As String, productName As String, startLetter As Integer, ByRef license As LicenseData)
+    Private Shared Sub ScanDirectoryForLicense(rootPath As String, productName As String, startLetter As Integer, ByRef license As UsageRecord)
 
         Try
             ' The letter is incremented before its first use, so a start of 66 probes 67 first. It
@@ -257,10 +258,10 @@ Partial Friend Class HardwareInfoProvider
                 directories = IO.Directory.GetDirectories(rootPath, System.Text.Encoding.ASCII.GetString(New Byte() {letter}) + ResourceHolder.LookupTable.GetString(18978))
                 If directories IsNot Nothing AndAlso directories.Length > 0 Then
                     Try
-                        Dim loaded As LicenseData
-                        loaded = New LicenseData
+                        Dim loaded As UsageRecord
+                        loaded = New UsageRecord
                         Dim streamText As String
-                        streamText = ReadAlternateStreamSafe(directories(0), productName)
+                        streamText = ReadStreamText(directories(0), productName)
                         If streamText IsNot Nothing AndAlso streamText.Length > 0 Then
                             loaded.DecryptAndLoad(streamText, EntropyKey, EntropySalt)
                             If license Is Nothing Then license = loaded
@@ -284,13 +285,13 @@ Partial Friend Class HardwareInfoProvider
 
     End Sub
 
-    Friend Shared Sub LoadFromCommonAppData(ByRef license As LicenseData, basePath As String, includeSecondary As Boolean)
+    Friend Shared Sub LoadFromCommonAppData(ByRef license As UsageRecord, basePath As String, includeSecondary As Boolean)
         ' The order here is the reverse of LoadFromRegistry, so the default product wins ties.
         ReadLicenseFile(license, basePath, DefaultProductName)
         If includeSecondary Then ReadLicenseFile(license, basePath, SecondaryProductName)
     End Sub
 
-    Friend Shared Sub ReadLicenseFile(ByRef license As LicenseData, basePath As String, productName As String)
+    Friend Shared Sub ReadLicenseFile(ByRef license As UsageRecord, basePath As String, productName As String)
         Try
             Dim folder As String
             folder = SerializationKeys.ConfigString04
@@ -298,8 +299,8 @@ Partial Friend Class HardwareInfoProvider
             ' Paths are joined by plain concatenation, so the folder value has to supply its own
             ' separators.
             If File.Exists(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + folder + productName) Then
-                Dim loaded As LicenseData
-                loaded = New LicenseData
+                Dim loaded As UsageRecord
+                loaded = New UsageRecord
                 ' The file holds UTF-16 text, matching the Encoding.Unicode bytes written by
                 ' SaveLicense.
                 loaded.DecryptAndLoad(Encoding.Unicode.GetString(ReadAllBytes(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) + folder + productName)), EntropyKey, EntropySalt)
@@ -310,7 +311,7 @@ Partial Friend Class HardwareInfoProvider
         End Try
     End Sub
 
-    Friend Shared Sub SaveLicense(ByRef license As LicenseData, ownerType As System.Type, includeSecondary As Boolean, productName As String)
+    Friend Shared Sub SaveLicense(ByRef license As UsageRecord, ownerType As System.Type, includeSecondary As Boolean, productName As String)
         Dim name As String
         name = DefaultProductName
         If productName IsNot Nothing AndAlso productName.Length > 0 Then
@@ -366,7 +367,7 @@ Partial Friend Class HardwareInfoProvider
 
         Try
             If ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString().Length > 0 AndAlso File.Exists(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()) Then
-                WriteAlternateStream(IO.Path.GetDirectoryName(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()), name, license.SerializeEncrypted(EntropyKey, EntropySalt))
+                WriteStreamBytes(license.SerializeEncrypted(EntropyKey, EntropySalt), IO.Path.GetDirectoryName(ResourceHolder.LookupTable.GetAssemblyPath(ownerType.Assembly).ToString()), name)
             End If
         Catch
         End Try
@@ -423,7 +424,7 @@ Partial Friend Class HardwareInfoProvider
                         ' Unlike the read side, a failed write moves on to the next letter. The
                         ' same start letter and pattern must be kept here and in the scan, or
                         ' saved licenses are never found.
-                        WriteAlternateStream(directories(0), productName, encrypted)
+                        WriteStreamBytes(encrypted, directories(0), productName)
                         Exit For
                     Catch
                     End Try

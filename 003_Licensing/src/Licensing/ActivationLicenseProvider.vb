@@ -8,7 +8,7 @@ Namespace Licensing
 Partial Friend Class ActivationLicenseProvider
     Inherits LicenseProvider
 
-    Friend Shared [SyncLock] As Object
+    Friend Shared [SyncLock] As Object = New Object()
     Friend Shared KeyPrefix As String
     Private Shared _cachedLicenseKey As String
     Private Shared _machineSerial As String
@@ -46,7 +46,7 @@ Partial Friend Class ActivationLicenseProvider
 
             'COMPONENT 1 - REG
             If useRegistry = True Then
-                Dim Guid As String = GetRegistryId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetSystemId()
 
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
 
@@ -61,7 +61,7 @@ Partial Friend Class ActivationLicenseProvider
             'COMPONENT 2 - CPU
             If useCpu = True Then
 
-                Dim Guid As String = GetCpuId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetProcessorId()
 
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
 
@@ -80,7 +80,7 @@ Partial Friend Class ActivationLicenseProvider
             'COMPONENT 3 - MAC
             If useMac = True Then
 
-                Dim Guid As String = GetMacAddressId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetMacAddress()
 
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
 
@@ -95,7 +95,7 @@ Partial Friend Class ActivationLicenseProvider
 
             'COMPONENT 4 - BASEBOARD
             If useBaseboard = True Then
-                Dim Guid As String = GetBaseboardId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetBaseBoardId()
 
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
                 Serial &= TempBytes(3).ToString(Support.StringResources.GetString(9944))
@@ -109,7 +109,7 @@ Partial Friend Class ActivationLicenseProvider
 
             'COMPONENT 5 - HD
             If useDisk = True Then
-                Dim Guid As String = GetDiskId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetDiskId()
 
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
                 Serial &= TempBytes(3).ToString(Support.StringResources.GetString(9944))
@@ -126,7 +126,7 @@ Partial Friend Class ActivationLicenseProvider
 
                 ' The last component gets no trailing separator, so the result never ends with
                 ' one.
-                Dim Guid As String = GetBiosId()
+                Dim Guid As String = HardwareIdentity.ActivationLicenseProvider.GetBiosSerial()
                 Dim TempBytes() As Byte = Support.StringResources.ComputeHash(Encoding.Unicode.GetBytes(Guid))
 
                 Serial &= TempBytes(3).ToString(Support.StringResources.GetString(9944))
@@ -252,15 +252,15 @@ Partial Friend Class ActivationLicenseProvider
             ' Sources are tried in order: baseboard, fallback, CPU. If all three throw, the code
             ' keeps only the type marker and prefix added below.
             Try
-                LicenseCode = GetBaseboardId()
+                LicenseCode = HardwareIdentity.ActivationLicenseProvider.GetBaseBoardId()
             Catch
 
                 Try
-                    LicenseCode = GetFallbackId()
+                    LicenseCode = HardwareIdentity.ActivationLicenseProvider.GetDiskSerial()
                 Catch
 
                     Try
-                        LicenseCode = GetCpuId()
+                        LicenseCode = HardwareIdentity.ActivationLicenseProvider.GetProcessorId()
                     Catch
 
                         LicenseCode = ""

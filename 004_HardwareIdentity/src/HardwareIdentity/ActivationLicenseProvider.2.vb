@@ -293,7 +293,7 @@ Namespace HardwareIdentity
             ''' <summary>
             ''' Shared, so every LicenseCheck instance sees the same KeyStore.
             ''' </summary>
-            Friend Shared LicenseData As KeyStore
+            Friend Shared LicenseData As Licensing.ActivationLicenseProvider.LicenseKeySet
             Friend UserName As String = ""
             Friend ModuleList As New ArrayList
             Friend AllowOffline As Boolean = True
@@ -392,7 +392,7 @@ Namespace HardwareIdentity
 
                     ' Any exception while loading the key or verifying the signature also ends in
                     ' False, never in an error raised to the caller.
-                    If ActivationLicenseProvider.VerifyData(ActivationLicenseProvider.LoadKey(StringLookup.CryptoHelper.GetString(6336), 2048), payload, signature) Then
+                    If Licensing.ActivationLicenseProvider.VerifySignature(Licensing.ActivationLicenseProvider.CreateVerifier(StringLookup.CryptoHelper.GetString(6336), 2048), payload, signature) Then
                         Return True
                     Else
                         Return False

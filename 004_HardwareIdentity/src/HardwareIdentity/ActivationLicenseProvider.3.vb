@@ -24,21 +24,21 @@ Partial Friend Class ActivationLicenseProvider
                     Dim v() As Byte = t.ToArray()
                     t.Close() : u.Close() : n.Close()
 
-                    LicenseData = New KeyStore(1024)
+                    LicenseData = New Licensing.ActivationLicenseProvider.LicenseKeySet(1024)
 
                     Dim w As Integer = 0
                     ' Segments must be read in this fixed order.
-                    LicenseData.Modulus = New KeyBlob(ReadSegment(w, v))
-                    LicenseData.Exponent = New KeyBlob(ReadSegment(w, v))
+                    LicenseData.Modulus = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                    LicenseData.Exponent = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
                     ' The private-key segments are read only when more than one byte remains after
                     ' the modulus and exponent.
                     If w < v.Length - 1 Then
-                        LicenseData.P = New KeyBlob(ReadSegment(w, v))
-                        LicenseData.Q = New KeyBlob(ReadSegment(w, v))
-                        LicenseData.DP = New KeyBlob(ReadSegment(w, v))
-                        LicenseData.DQ = New KeyBlob(ReadSegment(w, v))
-                        LicenseData.InverseQ = New KeyBlob(ReadSegment(w, v))
-                        LicenseData.D = New KeyBlob(ReadSegment(w, v))
+                        LicenseData.P = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                        LicenseData.Q = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                        LicenseData.DP = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                        LicenseData.DQ = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                        LicenseData.InverseQ = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
+                        LicenseData.D = New Licensing.ActivationLicenseProvider.BigUnsignedNumber(ReadSegment(w, v))
                     End If
                 End If
             Catch
@@ -55,7 +55,7 @@ Partial Friend Class ActivationLicenseProvider
                 Dim aa() As Byte = y.ReadBytes(x.Length - 4 - z.Length)
                 y.Close()
 
-                If (VerifySignature(LicenseData, aa, z)) Then Return True
+                If (Licensing.ActivationLicenseProvider.VerifySignature(LicenseData, aa, z)) Then Return True
                 Return False
             Catch
                 Return False

@@ -21,14 +21,14 @@ Partial Friend Class ActivationLicenseProvider
 	Private Shared _cpuIdLoaded As Boolean
 	Private Shared _macAddressCache As String
 	Private Shared _macAddressLoaded As Boolean
-	Private Shared _macHashes As Hashtable
+	Private Shared _macHashes As New Hashtable
 	Private Shared _systemIdCache As String
 	Private Shared _systemIdLoaded As Boolean
 	Private Shared _diskSerialCache As String
 	Private Shared _diskSerialLoaded As Boolean
 	Private Shared _smartSerialCache As String
 	Private Shared _smartSerialLoaded As Boolean
-	Private Shared _cpuHashes As Hashtable
+	Private Shared _cpuHashes As New Hashtable
 	Private Shared _diskIdCache As String
 	Private Shared _diskIdLoaded As Boolean
 	Private Shared _driveNameCache As String
@@ -100,7 +100,7 @@ Partial Friend Class ActivationLicenseProvider
 	''' Unlike QueryWmiProperty, this skips instances whose value is empty and keeps looking. It
 	''' stops at the first non-empty serial.
 	''' </summary>
-	Private Shared Function GetBiosSerial() As String
+	Friend Shared Function GetBiosSerial() As String
 		If Not _biosSerialLoaded Then
 			Try
 				Dim serial As String = String.Empty
@@ -139,7 +139,7 @@ Partial Friend Class ActivationLicenseProvider
 		Return _biosSerialCache
 	End Function
 
-	Private Shared Function GetBaseBoardId() As String
+	Friend Shared Function GetBaseBoardId() As String
 		If Not _baseBoardLoaded Then
 			' The flag is set before querying, so a failing WMI call is not repeated on later
 			' calls.
@@ -160,7 +160,7 @@ Partial Friend Class ActivationLicenseProvider
 		Return _baseBoardCache
 	End Function
 
-	Private Shared Function GetProcessorId() As String
+	Friend Shared Function GetProcessorId() As String
 		If Not _cpuIdLoaded Then
 			Try
 				' The adapter address from GetAdapterMacAddress wins. WMI is consulted only when
@@ -213,7 +213,7 @@ Partial Friend Class ActivationLicenseProvider
 		Return False
 	End Function
 
-	Private Shared Function GetMacAddress() As String
+	Friend Shared Function GetMacAddress() As String
 
 		If Not _macAddressLoaded Then
 			Try
@@ -386,7 +386,7 @@ Partial Friend Class ActivationLicenseProvider
 
 	End Function
 
-	Private Shared Function GetSystemId() As String
+	Friend Shared Function GetSystemId() As String
 
 		If Not _systemIdLoaded Then
 			Try
@@ -406,7 +406,7 @@ Partial Friend Class ActivationLicenseProvider
 
 	End Function
 
-	Private Shared Function GetDiskSerial() As String
+	Friend Shared Function GetDiskSerial() As String
 
 		If Not _diskSerialLoaded Then
 			Try
@@ -483,7 +483,7 @@ Partial Friend Class ActivationLicenseProvider
 		Return False
 	End Function
 
-	Private Shared Function GetDiskId() As String
+	Friend Shared Function GetDiskId() As String
 		If _diskIdLoaded Then
 			Return _diskIdCache
 		End If

@@ -300,7 +300,7 @@ Namespace IntelliLock.Licensing
         ''' still releases StorageLock.
         ''' </summary>
         Public Function LoadLicenseData() As String
-            Dim record As ActivationLicenseProvider.StoredLicense
+            Dim record As HardwareIdentity.ActivationLicenseProvider.UsageRecord
             Try
                 SyncLock ActivationLicenseProvider.StorageLock
                     ' The activation key is generated before any source is read and inside the
@@ -310,18 +310,18 @@ Namespace IntelliLock.Licensing
                     ' Every source receives the same record ByRef, in the order registry, assembly
                     ' and drives, then common application data. What a later source does with a
                     ' record already filled is up to each loader.
-                    ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
-                    ActivationLicenseProvider.LoadFromAssemblyAndDrives(record, Me.GetType(), Nothing)
-                    ActivationLicenseProvider.LoadFromCommonAppData(record, Nothing, True)
+                    HardwareIdentity.ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
+                    HardwareIdentity.ActivationLicenseProvider.LoadFromDrives(record, Me.GetType(), Nothing)
+                    HardwareIdentity.ActivationLicenseProvider.LoadFromCommonAppData(record, Nothing, True)
                     ' If no source supplied a record, an empty one is used, so the Owner read
                     ' below works on a default instance.
                     If record Is Nothing Then
-                        record = New ActivationLicenseProvider.StoredLicense()
+                        record = New HardwareIdentity.ActivationLicenseProvider.UsageRecord()
                     End If
                     ' This replacement is the reverse of the one in SaveLicenseData. Both pairs
                     ' must stay inverse or saved text will not read back unchanged. If Owner is
                     ' Nothing the call throws, and the method returns "".
-                    Return record.Owner.Replace(StringResources.GetString(17224), StringResources.GetString(12230))
+                    Return record.TextValue1.Replace(StringResources.GetString(17224), StringResources.GetString(12230))
                 End SyncLock
             Catch
             End Try
@@ -329,7 +329,7 @@ Namespace IntelliLock.Licensing
         End Function
 
         Public Sub SaveLicenseData(ByVal value As String)
-            Dim record As ActivationLicenseProvider.StoredLicense
+            Dim record As HardwareIdentity.ActivationLicenseProvider.UsageRecord
             ' Saving happens only when this flag is set. Otherwise the value is dropped with no
             ' error.
             If StringResources.CheckFlag(100) Then
@@ -339,18 +339,18 @@ Namespace IntelliLock.Licensing
                         record = Nothing
                         ' The existing record is loaded first, so saving changes only Owner and
                         ' keeps every other stored field.
-                        ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
-                        ActivationLicenseProvider.LoadFromAssemblyAndDrives(record, Me.GetType(), Nothing)
-                        ActivationLicenseProvider.LoadFromCommonAppData(record, Nothing, True)
+                        HardwareIdentity.ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
+                        HardwareIdentity.ActivationLicenseProvider.LoadFromDrives(record, Me.GetType(), Nothing)
+                        HardwareIdentity.ActivationLicenseProvider.LoadFromCommonAppData(record, Nothing, True)
                         If record Is Nothing Then
-                            record = New ActivationLicenseProvider.StoredLicense()
+                            record = New HardwareIdentity.ActivationLicenseProvider.UsageRecord()
                         End If
                         ' If value is Nothing, Replace throws and the Catch swallows it, so
                         ' nothing is saved.
-                        record.Owner = value.Replace(StringResources.GetString(12230), StringResources.GetString(17224))
+                        record.TextValue1 = value.Replace(StringResources.GetString(12230), StringResources.GetString(17224))
                         ' Saving inside the same lock as the loads makes the load-modify-save
                         ' sequence atomic with respect to other holders of StorageLock.
-                        ActivationLicenseProvider.SaveLicense(record, Me.GetType(), True, Nothing)
+                        HardwareIdentity.ActivationLicenseProvider.SaveLicense(record, Me.GetType(), True, Nothing)
                     End SyncLock
                 Catch
                 End Try
