@@ -20,7 +20,7 @@ Public Class AppConfig
 
 
     Public Sub SetDefaults()
-        InstalledResourceCode = "UNINITIALIZED"
+        InstalledResourceCode = String.Empty
         VerboseLoggingEnabled = False
         RG900_SerialNumber = DEFAULT_LOCAL_SERIAL_NUMBER
         RG900_TxPower_dBm = DEFAULT_LOCAL_TX_POWER
