@@ -43,4 +43,35 @@ Public Class LicenceTests
         Assert.Equal(clsIntelliLockLicense.ValidationCode, shown)
     End Sub
 
+    <Fact>
+    Public Sub DatabaseLookup_RefusedWithoutLicence()
+        Dim ex As TypeInitializationException = Assert.Throws(Of TypeInitializationException)(
+            Sub()
+                Dim lookup As New RenleTro.GalaxyTrack.Bobcat.DatabaseLookup("Server=none", IO.Path.GetTempPath())
+            End Sub)
+        Assert.IsType(Of System.ComponentModel.LicenseException)(ex.InnerException)
+    End Sub
+
+    ' A key handed over by the licence context counts only when it carries the maker's signature.
+    Private Class UnsignedKeyContext
+        Inherits System.ComponentModel.LicenseContext
+
+        Public Overrides Function GetSavedLicenseKey(ByVal type As Type, ByVal resourceAssembly As Reflection.Assembly) As String
+            Dim blob(299) As Byte
+            blob(0) = 128
+            Return Convert.ToBase64String(blob)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub LicenceProvider_RefusesUnsignedContextKey()
+        Dim saved As System.ComponentModel.LicenseContext = System.ComponentModel.LicenseManager.CurrentContext
+        Try
+            System.ComponentModel.LicenseManager.CurrentContext = New UnsignedKeyContext()
+            Assert.False(System.ComponentModel.LicenseManager.IsValid(GetType(RenleTro.GalaxyTrack.Bobcat.DatabaseLookup)))
+        Finally
+            System.ComponentModel.LicenseManager.CurrentContext = saved
+        End Try
+    End Sub
+
 End Class

@@ -80,7 +80,7 @@ Partial Friend Class ActivationLicenseProvider
         Dim key As String = Nothing
         If context IsNot Nothing Then key = context.GetSavedLicenseKey(type, Nothing)
         If key IsNot Nothing AndAlso IsSignedKey(key, AddressOf LicenseLoader.ValidateLicense) Then Return New KeyLicense(key)
-        If allowExceptions Then Throw New LicenseException(type, instance)
+        If allowExceptions Then Throw New LicenseException(type)
         Return Nothing
     End Function
 

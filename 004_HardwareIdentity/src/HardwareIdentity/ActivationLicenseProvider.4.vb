@@ -36,7 +36,7 @@ Partial Friend Class ActivationLicenseProvider
         Dim key As String = Nothing
         If context IsNot Nothing Then key = context.GetSavedLicenseKey(type, Nothing)
         If key IsNot Nothing AndAlso Licensing.ActivationLicenseProvider.IsSignedKey(key, AddressOf LicenseCheck.IsLicenseValid) Then Return New Licensing.ActivationLicenseProvider.KeyLicense(key)
-        If allowExceptions Then Throw New LicenseException(type, instance)
+        If allowExceptions Then Throw New LicenseException(type)
         Return Nothing
     End Function
 

@@ -313,13 +313,13 @@ Namespace IntelliLock.Licensing
                     HardwareIdentity.ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
                     HardwareIdentity.ActivationLicenseProvider.LoadFromDrives(record, Me.GetType(), Nothing)
                     HardwareIdentity.ActivationLicenseProvider.LoadFromCommonAppData(record, Nothing, True)
-                    ' If no source supplied a record, an empty one is used, so the Owner read
+                    ' If no source supplied a record, an empty one is used, so the TextValue1 read
                     ' below works on a default instance.
                     If record Is Nothing Then
                         record = New HardwareIdentity.ActivationLicenseProvider.UsageRecord()
                     End If
                     ' This replacement is the reverse of the one in SaveLicenseData. Both pairs
-                    ' must stay inverse or saved text will not read back unchanged. If Owner is
+                    ' must stay inverse or saved text will not read back unchanged. If TextValue1 is
                     ' Nothing the call throws, and the method returns "".
                     Return record.TextValue1.Replace(StringResources.GetString(17224), StringResources.GetString(12230))
                 End SyncLock
@@ -337,7 +337,7 @@ Namespace IntelliLock.Licensing
                     SyncLock ActivationLicenseProvider.StorageLock
                         ActivationLicenseProvider.GenerateActivationKey(True)
                         record = Nothing
-                        ' The existing record is loaded first, so saving changes only Owner and
+                        ' The existing record is loaded first, so saving changes only TextValue1 and
                         ' keeps every other stored field.
                         HardwareIdentity.ActivationLicenseProvider.LoadFromRegistry(record, Nothing, True)
                         HardwareIdentity.ActivationLicenseProvider.LoadFromDrives(record, Me.GetType(), Nothing)

@@ -39,6 +39,19 @@ Public Class DatabaseLookup
         ' Validate throws when no valid license is found. Thrown from a Shared constructor, that
         ' makes every later use of the type fail.
         LicenseManager.Validate(GetType(DatabaseLookup))
+        m_hostTables = New SortedList(Of String, String)
+        m_hostTables.Add("Colors", SQLCREATE_COLORS)
+        m_hostTables.Add("MoldMaster", SQLCREATE_MOLDMAST)
+        m_hostTables.Add("PaintedMaster", SQLCREATE_PNTDMAST)
+        m_hostTables.Add("RoutingMaster", SQLCREATE_ROUTEMAST)
+        m_hostTables.Add("SOMaster", SQLCREATE_SOMAST)
+    End Sub
+
+    ' The host tables are read through HostConnection; the local cache is HostCache.sdf in CacheFolder.
+    Public Sub New(ByVal HostConnection As String, ByVal CacheFolder As String)
+        _hostConnection = HostConnection
+        _localCSDFFilename = IO.Path.Combine(CacheFolder, CACHESDF_FILENAME)
+        _localCSDFConnection = "Data Source=" & _localCSDFFilename
     End Sub
 
     ''' <summary>
