@@ -1,6 +1,6 @@
 ' Stand-in for the maker's RenleTro.Windows.Forms.FormValidator, which can't be had here: text boxes are
 ' registered with a start value, a numeric range and flags; input outside the range is marked with an error
-' provider and the focus is kept on the box until it is mended.
+' provider and the focus is kept on the box until it is mended, though never so as to keep its form from closing.
 Imports System.Windows.Forms
 
 Namespace RenleTro.Windows.Forms
@@ -20,6 +20,8 @@ Namespace RenleTro.Windows.Forms
 
         Private ReadOnly mRules As New Dictionary(Of Control, NumberRule)
         Private ReadOnly mErrorProvider As New ErrorProvider()
+        Private ReadOnly mForms As New List(Of Form)
+        Private mHeldFocus As Boolean
 
         Public Sub AddInteger(ByVal Ctrl As TextBox, ByVal StartValue As Integer, ByVal MinValue As Integer, ByVal MaxValue As Integer, ByVal AllowEmpty As Boolean, ByVal [ReadOnly] As Boolean)
             Me.Add(Ctrl, StartValue.ToString(), New NumberRule With {.IsInteger = True, .MinValue = MinValue, .MaxValue = MaxValue, .AllowEmpty = AllowEmpty}, [ReadOnly])
@@ -43,6 +45,11 @@ Namespace RenleTro.Windows.Forms
 
         Private Sub Add(ByVal Ctrl As TextBox, ByVal StartText As String, ByVal Rule As NumberRule, ByVal [ReadOnly] As Boolean)
             If Not mRules.ContainsKey(Ctrl) Then AddHandler Ctrl.Validating, AddressOf OnValidating
+            Dim frm As Form = Ctrl.FindForm()
+            If frm IsNot Nothing AndAlso Not mForms.Contains(frm) Then
+                mForms.Add(frm)
+                AddHandler frm.FormClosing, AddressOf OnFormClosing
+            End If
             mRules(Ctrl) = Rule
             Ctrl.Text = StartText
             Ctrl.ReadOnly = [ReadOnly]
@@ -50,7 +57,14 @@ Namespace RenleTro.Windows.Forms
         End Sub
 
         Private Sub OnValidating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
-            If Not Me.CheckControl(CType(sender, Control)) Then e.Cancel = True
+            mHeldFocus = Not Me.CheckControl(CType(sender, Control))
+            If mHeldFocus Then e.Cancel = True
+        End Sub
+
+        ' Closing validates the active control first; a bad entry it holds marks the box but does not stop the close.
+        Private Sub OnFormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs)
+            If mHeldFocus Then e.Cancel = False
+            mHeldFocus = False
         End Sub
 
         ' Checks the text against the control's rule and sets or clears its error mark.
