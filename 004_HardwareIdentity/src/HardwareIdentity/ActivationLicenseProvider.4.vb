@@ -14,21 +14,6 @@ Partial Friend Class ActivationLicenseProvider
     Private Declare Function GetAdaptersInfo Lib "iphlpapi" (ByVal adapterInfo As IntPtr, ByRef bufferLength As Integer) As Integer
 
     ''' <summary>
-    ''' The leading fields of one native adapter record (IP_ADAPTER_INFO), up to its address.
-    ''' </summary>
-    Friend Structure AdapterInfoRecord
-        Public NextRecord As IntPtr
-        Public ComboIndex As Integer
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> _
-        Public AdapterName As String
-        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=132)> _
-        Public Description As String
-        Public nuPd9vjB9P As UInteger
-        <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8)> _
-        Public fVXdPc7niC As Byte()
-    End Structure
-
-    ''' <summary>
     ''' A key only from the licence context, and only one signed with the maker's key; otherwise
     ''' refused, and LicenseManager.Validate throws.
     ''' </summary>

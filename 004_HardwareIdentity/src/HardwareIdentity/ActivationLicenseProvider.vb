@@ -594,7 +594,7 @@ Partial Friend Class ActivationLicenseProvider
 	Friend Shared Function GetAdapterMacAddress() As String
 		Dim mac As String = String.Empty
 		Try
-			Dim OutBufLen As Long = Marshal.SizeOf(GetType(AdapterInfoRecord))
+			Dim OutBufLen As Long = Marshal.SizeOf(GetType(Licensing.ActivationLicenseProvider.NativeRecord))
 			Dim pArray As IntPtr = Marshal.AllocHGlobal(New IntPtr(OutBufLen))
 			Dim stat As Integer = GetAdaptersInfo(pArray, OutBufLen)
 			' 111 is ERROR_BUFFER_OVERFLOW. GetAdaptersInfo has then written the size it needs
@@ -608,12 +608,12 @@ Partial Friend Class ActivationLicenseProvider
 
 				' Only the first adapter record is read. The pointer is never advanced to later
 				' records.
-				Dim AI As AdapterInfoRecord = CType(Marshal.PtrToStructure(pAI, GetType(AdapterInfoRecord)), AdapterInfoRecord)
+				Dim AI As Licensing.ActivationLicenseProvider.NativeRecord = CType(Marshal.PtrToStructure(pAI, GetType(Licensing.ActivationLicenseProvider.NativeRecord)), Licensing.ActivationLicenseProvider.NativeRecord)
 				Dim i As Integer = 0
-				' Each of the first AI.nuPd9vjB9P bytes is formatted with j3UeLM7KS(7332) and
+				' Each of the first AI._flags bytes is formatted with j3UeLM7KS(7332) and
 				' appended with no separator.
-				While i < CLng(AI.nuPd9vjB9P)
-					mac = mac & AI.fVXdPc7niC(i).ToString(StringLookup.CryptoHelper.j3UeLM7KS(7332))
+				While i < CLng(AI._flags)
+					mac = mac & AI._digest(i).ToString(StringLookup.CryptoHelper.j3UeLM7KS(7332))
 					i += 1
 				End While
 				Marshal.FreeHGlobal(pArray)
