@@ -121,6 +121,39 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub FailedWriteAndFailedVerifyAreShownAndReVerifyDoesNotRewrite()
+        Dim Seed As New clsDBManager
+        Dim EXPNumber As String = (DateTime.Now.Ticks Mod 900000 + 1000).ToString()
+        LoadMainWindow()
+
+        ' No tag in the field: the write fails.
+        IO.File.WriteAllLines(mFieldFile, New String() {})
+        EnterTagData(EXPNumber, 80)
+        Click(mForm.btnWrite)
+        Assert.True(WaitUntil(Function() mForm.lblAction.Text = "Write Of Tag Failed"))
+
+        ' The tag is written, then leaves the field before the window asks for the read-back.
+        IO.File.WriteAllLines(mFieldFile, {BlankTag})
+        Click(mForm.btnWrite)
+        Dim Deadline As DateTime = DateTime.Now.AddSeconds(5)
+        While IO.File.ReadAllText(mFieldFile).Trim() = BlankTag AndAlso DateTime.Now < Deadline
+            Threading.Thread.Sleep(20)
+        End While
+        Dim WrittenLine As String = IO.File.ReadAllText(mFieldFile).Trim()
+        IO.File.WriteAllLines(mFieldFile, New String() {})
+        Assert.True(WaitUntil(Function() mForm.lblAction.Text = "Failed To Verify RFID Tag Contents", 12000))
+        Assert.Equal("Re-Verify Tag", mForm.btnWrite.Text)
+
+        ' Back in the field: the button reads it again without writing.
+        IO.File.WriteAllLines(mFieldFile, {WrittenLine})
+        mActions.Clear()
+        Click(mForm.btnWrite)
+        Assert.True(WaitUntil(Function() mActions.Any(Function(a) a.StartsWith("RFID Tag Verified"))))
+        Assert.DoesNotContain("Writing to RFID Tag", mActions)
+        Assert.True(clsDBManager.EXPNumbers.Exists(EXPNumber))
+    End Sub
+
+    <Fact>
     Public Sub CheckTagShowsTheFieldsOrWrongTagType()
         Dim Tag As New BCAT96(BCAT96.FilterValues.Other, 4321UL) With {.MogulLoopCount = 2, .MinMogulTime = 10, .MaxMogulTime = 20, .MinRCTime = 30, .MaxRCTime = 50}
         IO.File.WriteAllLines(mFieldFile, {Tag.GetHexString()})
