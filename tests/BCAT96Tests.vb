@@ -59,6 +59,9 @@ Public Class BCAT96Tests
         Assert.True(BCAT96.TryParseTagEncodingURI("bcat-96:1.2.3.4.5.9.000011", shortForm))
         Assert.True(tag.Equals(shortForm))
         Assert.True(tag.Equals(BCAT96.TryConvertRawURItoBCAT96("urn:mellelio:tag:BCAT-96:1.2.3.4.5.9.000011")))
+        ' Several digits a field, an EXP number above 32767 and a short loop count.
+        Assert.True(BCAT96.TryParseTagEncodingURI("urn:mellelio:tag:BCAT-96:2.123456.154.1656.69.291.5", tag))
+        AssertFields(tag, BCAT96.FilterValues.Pallet, 123456, 154, 1656, 69, 291, 5)
 
         Assert.Throws(Of EPCUriInvalidException)(Function() BCAT96.ParseTagEncodingURI("urn:mellelio:tag:BCAT-96:1.2.3"))
         Assert.False(BCAT96.TryParseTagEncodingURI("urn:mellelio:tag:BCAT-96:1.2.3.4.5.9.000000", tag))
@@ -91,6 +94,7 @@ Public Class BCAT96Tests
         Assert.NotNull(BCAT96.TryConvertTagHexToBCAT96("3108" & body))
         ' GS1 EPC (toggle bit clear), a reserved AFI, another AFI, a wrong length in the PC word.
         For Each pc In {"3000", "310B", "3101", "2908"}
+            Assert.False(BCAT96.IsValidGen2PC(Convert.ToUInt16(pc, 16)))
             Assert.Null(BCAT96.TryConvertTagHexToBCAT96(pc & body))
             Dim data As UShort() = tag.GetFullData()
             data(0) = Convert.ToUInt16(pc, 16)

@@ -38,9 +38,9 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         ''' Matches one digit from 0 to 3.
         ''' </summary>
         Private Const RegexPatFilter As String = "[0-3]" ' 2 bits
-        Private Const RegexPatExpNumber As String = "[0-255]"
-        Private Const RegexPatLapTime As String = "[0-4095]"
-        Private Const RegexPatMogulLoopCnt As String = "([0-9]{5}[1-9])"
+        Private Const RegexPatExpNumber As String = "[0-9]{1,6}"
+        Private Const RegexPatLapTime As String = "[0-9]{1,4}"
+        Private Const RegexPatMogulLoopCnt As String = "([0-9]{1,6})"
         '''<summary>Regular expression that matches the tag body (excluding URI namespace specifier).</summary>
         Public Const UriRegexPatternTagBody As String = RegexPatFilter & "\." & RegexPatExpNumber & "\." & RegexPatLapTime & "\." & RegexPatLapTime & "\." & RegexPatLapTime & "\." & RegexPatLapTime & "\." & RegexPatMogulLoopCnt
         '''<summary>Regular expression that matches the full tag encoding.</summary>
@@ -402,7 +402,7 @@ Namespace RenleTro.GalaxyTrack.Bobcat
                 ' MinMogul, MaxMogul and loop count.
                 Dim Values As String() = Split(4).Split("."c)
                 Dim FilterValue As FilterValues = CType(CByte(Values(0)), FilterValues)
-                Dim ExpNumber As UShort = CUShort(CShort(Values(1)))
+                Dim ExpNumber As UInteger = CUInt(Values(1))
                 Dim MinRCTime As UShort = CUShort(CShort(Values(2)))
                 Dim MaxRCTime As UShort = CUShort(CShort(Values(3)))
                 Dim MinMogulTime As UShort = CUShort(CShort(Values(4)))
@@ -464,8 +464,8 @@ Namespace RenleTro.GalaxyTrack.Bobcat
             If Functions.GetNumWordsFromPC(Gen2PC) <> Functions.WordsForNumBits(NumBits) Then Return False
             If Not Functions.GetNSIToggleBitFromPC(Gen2PC) Then Return False 'NSI toggle bit must be set
             Dim AFI As Byte = Functions.GetAFIFromPC(Gen2PC)
-            Try 'Converting the afi to FilterValue value will confirm range
-                AFIToFilterValue(AFI)
+            Try 'Converting the afi to FilterValue and back will confirm range (AFI 8-10 only)
+                If FilterValueToAFI(AFIToFilterValue(AFI)) <> AFI OrElse AFIToFilterValue(AFI) > FilterValues.Pallet Then Return False
             Catch ex As Exception
                 Return False
             End Try
@@ -483,8 +483,8 @@ Namespace RenleTro.GalaxyTrack.Bobcat
             End If
         End Sub
         ''' <summary>Validates the EXP number range and returns the encoded value.</summary>
-        ''' <param name="ExpNumber">The <see cref="EXPNumber"/> UInt16 bit value.</param>
-        Protected Shared Function EncodeEXPNumber(ByVal ExpNumber As UInt16) As ULong
+        ''' <param name="ExpNumber">The <see cref="EXPNumber"/> UInt32 bit value.</param>
+        Protected Shared Function EncodeEXPNumber(ByVal ExpNumber As UInt32) As ULong
             ' Zero throws, and an accepted value is returned unchanged.
             If ExpNumber < MinEXPNumericValue Or MaxEXPNumericValue < ExpNumber Then
                 Throw New EPCFieldOutOfRangeException(EncodingScheme, "EXPNumber", ExpNumber, MinEXPNumericValue, MaxEXPNumericValue)

@@ -52,8 +52,8 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         ''' <param name="Gen2PC">16-bit Gen2 Tag PC value.</param>
         ''' <param name="EPCData">EPC data values (an array of 6 UInt16 values) read from the tag <b>Memory > Reserved</b> bank.</param>
         Public Overrides Function Create(ByVal NumBits As Integer, ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As NonEPCTag
-            ' A PC with the wrong word count or a cleared NSI toggle yields Nothing. An AFI
-            ' outside 8-10 still throws from the BCAT96 constructor.
+            ' A PC with the wrong word count, a cleared NSI toggle or an AFI outside 8-10 yields
+            ' Nothing.
             If Not BCAT96.IsValidGen2PC(Gen2PC) Then Return Nothing
             Dim g = New BCAT96(Gen2PC, EPCData)
             'Test the constructed object to ensure it is valid

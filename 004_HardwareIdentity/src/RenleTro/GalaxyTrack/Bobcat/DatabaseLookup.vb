@@ -90,15 +90,15 @@ Public Class DatabaseLookup
             ' each key must match the table name in its CREATE statement. The SortedList is
             ' Shared, so every instance copies the same tables, in key order.
             For Each tablename As String In m_hostTables.Keys
-                If Data.Misc.CopyTable(NetworkDBConnection, LocalCSDFConnection, tablename) = True Then
+                statuscheck = Data.Misc.CopyTable(NetworkDBConnection, LocalCSDFConnection, tablename)
+                If statuscheck = True Then
                     ' This is set after each table that copies, so it records the latest table
                     ' copied, not the end of a full pull.
                     _dtLastHostPull = Date.Now
-                    statusPullRecord = statusPullRecord And statuscheck
                 End If
+                statusPullRecord = statusPullRecord And statuscheck
             Next
-            ' A table whose CopyTable returns False does not change this result. Only an exception
-            ' makes the method return False.
+            ' A table whose CopyTable returns False makes this result False, as does an exception.
             Return statusPullRecord
         Catch ex As Exception
             RenleTro.Logger.AppLogger.LogMsg(Logger.LogLevel.Error, "PullRecord Failure: {0}", ex)
@@ -352,6 +352,7 @@ Public Class DatabaseLookup
             While (rdrGetTableName.Read)
                 TableNames.Add(SqlConnectionManager.GetStringValue(rdrGetTableName("TABLE_NAME"), "", True))
             End While
+            rdrGetTableName.Close()
             Return True
         Catch ex As Exception
             AppLogger.LogMsg(Logger.LogLevel.Error, "Deploy Hierarchy error - In function GetTableNames: {0}", ex)
@@ -387,6 +388,7 @@ Public Class DatabaseLookup
             While (rdrGetTableName.Read)
                 ColumNames.Add(SqlConnectionManager.GetStringValue(rdrGetTableName("column_name"), "", True))
             End While
+            rdrGetTableName.Close()
             Return True
 
         Catch ex As Exception
@@ -431,6 +433,7 @@ Public Class DatabaseLookup
             Next
 
         End If
+        LocalCSDFConnection.Close()
 
         Return m_CheckedLocalCache
     End Function
@@ -517,9 +520,9 @@ Public Class MoldMasterRecord
         ' Image is cleared first, so if FromStream throws, the record is left with no image
         ' instead of the previous one.
         Image = Nothing
-        Using stream As New IO.MemoryStream(img)
-            Image = Drawing.Image.FromStream(stream)
-        End Using
+        ' The stream stays open: the image reads from it for as long as it is used.
+        Dim stream As New IO.MemoryStream(img)
+        Image = Drawing.Image.FromStream(stream)
     End Sub
 End Class
 
