@@ -286,13 +286,14 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
     Public Function StopReadTagWithWait(Optional ByVal Timeout_ms As Integer = 1500) As Boolean
 
         ' mReadTagStopped is auto-reset. A stop done through StopReadTag with nobody waiting
-        ' leaves it set, and the next StopReadTagWithWait then returns True at once. On timeout
+        ' leaves it set, so it is cleared before asking for this stop. On timeout
         ' this returns False, but the queued stop still runs later. All events are raised from the
         ' ThreadMain thread, so a handler that calls this blocks the thread that would process the
         ' stop, and the wait always times out.
         Dim StopDone As Boolean = False
 
         ' Ask for stop
+        mReadTagStopped.Reset()
         StopReadTag()
 
         ' Wait until stopping is completed
@@ -337,6 +338,7 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
         Dim StopDone As Boolean = False
 
         ' Ask for stop
+        mWriteTagStopped.Reset()
         StopWriteTag()
 
         ' Wait until stopping is completed

@@ -168,6 +168,7 @@ Public Class clsDBManager
             ' the one the EXPNumbers methods open.
             Dim engine As New SqlCeEngine(mConnectionString)
             engine.CreateDatabase()
+            engine.Dispose()
 
             Dim cn As New SqlCeConnection(mConnectionString)
             cn.Open()

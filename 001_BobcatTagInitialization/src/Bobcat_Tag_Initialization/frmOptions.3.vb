@@ -211,8 +211,8 @@ Partial Public Class frmOptions
     Private Sub SaveSettings()
         Try
             ' The text is converted with the current culture. A non-numeric value throws here,
-            ' before anything is written, and the exception is only logged, so OnOkClicked still
-            ' closes with OK.
+            ' before anything is written; the exception is logged and passed on, so OnOkClicked
+            ' keeps the dialog open.
             App.Configuration.RG900_TxPower_dBm = CType(Me.txtRG900Power.Text, Double)
             App.Configuration.VerboseLoggingEnabled = Me.cbVerboseLoggingEnabled2.Checked
             App.Configuration.RG900_SerialNumber = Me.cboRG900SerialNumber.Text
@@ -222,6 +222,7 @@ Partial Public Class frmOptions
             App.Configuration.Write()
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Errors, "SaveSettings", Me.Text, ex.Message & vbCrLf & ex.ToString)
+            Throw
         End Try
     End Sub
 

@@ -60,7 +60,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property _error() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("delete", resourceCulture)
+                Dim obj As Object = ResourceLookup.GetObject("error", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property

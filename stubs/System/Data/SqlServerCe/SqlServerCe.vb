@@ -248,6 +248,7 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public NotInheritable Class SqlCeEngine
+        Implements IDisposable
 
         Private ReadOnly mConnectionString As String
 
@@ -260,6 +261,10 @@ Namespace System.Data.SqlServerCe
             Dim file As String = SqlCeConnection.GetDataSource(mConnectionString)
             If IO.File.Exists(file) Then Throw New IO.IOException(String.Format("The database file already exists: {0}", file))
             SqliteConnection.CreateFile(file)
+        End Sub
+
+        ' Holds no open file between calls, so there is nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
     End Class
