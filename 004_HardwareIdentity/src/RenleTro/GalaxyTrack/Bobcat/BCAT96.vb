@@ -464,8 +464,8 @@ Namespace RenleTro.GalaxyTrack.Bobcat
             If Functions.GetNumWordsFromPC(Gen2PC) <> Functions.WordsForNumBits(NumBits) Then Return False
             If Not Functions.GetNSIToggleBitFromPC(Gen2PC) Then Return False 'NSI toggle bit must be set
             Dim AFI As Byte = Functions.GetAFIFromPC(Gen2PC)
-            Try 'Converting the afi to FilterValue and back will confirm range (AFI 8-10 only)
-                If FilterValueToAFI(AFIToFilterValue(AFI)) <> AFI OrElse AFIToFilterValue(AFI) > FilterValues.Pallet Then Return False
+            Try 'The factory's AFI list (8-10) confirms range, as the constructor does
+                If Not BCAT96Factory.Instance.IsValidAFI(AFI) Then Return False
             Catch ex As Exception
                 Return False
             End Try
