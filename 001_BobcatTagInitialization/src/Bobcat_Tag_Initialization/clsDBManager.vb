@@ -50,7 +50,6 @@ Public Class clsDBManager
         Try
             mConnectionString = If(pConnectionString, "Data Source=" & cSDBNAME)
             mConnection = New SqlCeConnection(mConnectionString)
-            mConnection = New SqlCeConnection(mConnectionString)
             ' CheckDBVersion reads the first line of this file as the stored database version.
             mDBSourcePath = Path.Combine(mDBDirectory, "Bobcat_Tag_Init.sdf")
 
@@ -72,7 +71,7 @@ Public Class clsDBManager
     Public Shared Function TestDBConnection() As Boolean
         TestDBConnection = False
         Try
-            If (Not ((mConnection Is Nothing))) Then
+            If mConnection IsNot Nothing Then
                 mConnection.Open()
                 If (mConnection.State = ConnectionState.Open) Then
                     mConnection.Close()
@@ -92,7 +91,7 @@ Public Class clsDBManager
     Private Sub CheckDBVersion()
 
         ' With this setting off, neither the version file nor the database file is touched.
-        If ApexSettings.Default.CheckForNewDB = True Then
+        If My.Settings.CheckForNewDB = True Then
             Dim storedDBVersion As String = ""
 
             ' A missing version file counts as "None", and that is the only case that rebuilds the
@@ -143,9 +142,7 @@ Public Class clsDBManager
     Private Sub SetDBFileVersionNum(ByVal dbFilePath As String)
         'Write the DB version number to the DB text file.
         Using dbStrm As StreamWriter = New StreamWriter(mDBSourcePath, False, Encoding.UTF8)
-            ' This value matches cSDBVER. If the two ever differ, every later start logs a version
-            ' mismatch and keeps the old database.
-            dbStrm.WriteLine("1.1")
+            dbStrm.WriteLine(cSDBVER)
         End Using
     End Sub
 
@@ -181,13 +178,13 @@ Public Class clsDBManager
                     cmd = cn.CreateCommand
                     ' ExpNumber is the primary key and holds at most 10 characters, so duplicate
                     ' or longer numbers fail on insert.
-                    cmd.CommandText = "CREATE TABLE EXPNumbers ( [ExpNumber] [nvarchar](10) PRIMARY KEY NOT NULL, [TimeStamp] [datetime] NOT NULL )"
+                    cmd.CommandText = cSQLCREATEEXPNUMBERS
                     cmd.ExecuteNonQuery()
                 Catch ex As Exception 'DB Already Exists Error
-                    AppLogger.LogMsg(LogLevel.Error, clsValidation.BA_abcdefg, ex)
+                    AppLogger.LogMsg(LogLevel.Error, clsValidation.TableCreateError, ex)
                 End Try
             Catch ex As Exception
-                AppLogger.LogMsg(LogLevel.Error, clsValidation.BA_abcdefg, ex)
+                AppLogger.LogMsg(LogLevel.Error, clsValidation.TableCreateError, ex)
             End Try
 
             cn.Close()
@@ -209,23 +206,23 @@ Public Class clsDBManager
     ''' Create the table on the current connection.
     ''' </summary>
     ''' <returns>True  if the table step completed</returns>
-    Private Function CreateDB15() As Boolean
+    Private Function CreateTable() As Boolean
         ' The shared Connection must already be open, because this method neither opens nor closes
         ' it. It returns True even when table creation fails.
         Try
             Try
                 Dim cmd As SqlCeCommand
                 cmd = Connection.CreateCommand
-                cmd.CommandText = "CREATE TABLE EXPNumbers ( [ExpNumber] [nvarchar](10) PRIMARY KEY NOT NULL, [TimeStamp] [datetime] NOT NULL )"
+                cmd.CommandText = cSQLCREATEEXPNUMBERS
                 cmd.ExecuteNonQuery()
 
             Catch ex As Exception 'DB Already Exists Error
-                AppLogger.LogMsg(LogLevel.Error, clsValidation.BA_abcdefg, ex)
+                AppLogger.LogMsg(LogLevel.Error, clsValidation.TableCreateError, ex)
             End Try
 
             Return True
         Catch ex As Exception
-            AppLogger.LogMsg(LogLevel.Error, clsValidation.BA_abcdefg, ex)
+            AppLogger.LogMsg(LogLevel.Error, clsValidation.TableCreateError, ex)
         End Try
 
         Return False
@@ -286,8 +283,8 @@ Public Class clsDBManager
 
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error,
-                                 clsName & ClsValidation.BE_abcdefg, ClsValidation.ER_abcdefg, "Exists",
-                                 ex.Message, ClsValidation.ST_abcdefg & ex.ToString)
+                                 clsName & clsValidation.ErrorLineFormat, clsValidation.ErrorLabel, "Exists",
+                                 ex.Message, clsValidation.StackTraceLabel & ex.ToString)
             Finally
                 If (cmd IsNot Nothing) AndAlso cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
@@ -301,7 +298,6 @@ Public Class clsDBManager
 
         Public Shared Function GetLast() As String
 
-            Dim intVal As Integer = 0
             Dim val As String = ""
             Dim cmd As SqlCeCommand = Nothing
 
@@ -317,11 +313,6 @@ Public Class clsDBManager
                 ' The raw string from the query is what gets returned. If the query throws, the
                 ' empty string is returned instead.
                 val = CType(cmd.ExecuteScalar, String)
-                If (val IsNot Nothing) AndAlso (IsNumeric(val)) Then
-                    intVal = CType(val, Integer)
-                Else
-                    intVal = 0
-                End If
 
                 If cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
@@ -329,8 +320,8 @@ Public Class clsDBManager
 
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error,
-                                 clsName & ClsValidation.BE_abcdefg, ClsValidation.ER_abcdefg, "GetLast",
-                                 ex.Message, ClsValidation.ST_abcdefg & ex.ToString)
+                                 clsName & clsValidation.ErrorLineFormat, clsValidation.ErrorLabel, "GetLast",
+                                 ex.Message, clsValidation.StackTraceLabel & ex.ToString)
             Finally
                 If (cmd IsNot Nothing) AndAlso cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
@@ -375,8 +366,8 @@ Public Class clsDBManager
                 rc = (rowsAffected > 0)
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error,
-                                 clsName & ClsValidation.BE_abcdefg, ClsValidation.ER_abcdefg, "Insert",
-                                 ex.Message, ClsValidation.ST_abcdefg & ex.ToString)
+                                 clsName & clsValidation.ErrorLineFormat, clsValidation.ErrorLabel, "Insert",
+                                 ex.Message, clsValidation.StackTraceLabel & ex.ToString)
             Finally
                 If (cmd IsNot Nothing) AndAlso cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
@@ -421,8 +412,8 @@ Public Class clsDBManager
                 rc = (rowsAffected > 0)
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error,
-                                 clsName & ClsValidation.BE_abcdefg, ClsValidation.ER_abcdefg, "Update",
-                                 ex.Message, ClsValidation.ST_abcdefg & ex.ToString)
+                                 clsName & clsValidation.ErrorLineFormat, clsValidation.ErrorLabel, "Update",
+                                 ex.Message, clsValidation.StackTraceLabel & ex.ToString)
             Finally
                 If (cmd IsNot Nothing) AndAlso cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()
@@ -465,8 +456,8 @@ Public Class clsDBManager
                 rc = (rowsAffected >= 0)
             Catch ex As Exception
                 AppLogger.LogMsg(LogLevel.Error,
-                                 clsName & ClsValidation.BE_abcdefg, ClsValidation.ER_abcdefg, "Delete",
-                                 ex.Message, ClsValidation.ST_abcdefg & ex.ToString)
+                                 clsName & clsValidation.ErrorLineFormat, clsValidation.ErrorLabel, "Delete",
+                                 ex.Message, clsValidation.StackTraceLabel & ex.ToString)
             Finally
                 If (cmd IsNot Nothing) AndAlso cmd.Connection.State = ConnectionState.Open Then
                     cmd.Connection.Close()

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("True")> _
+        Public ReadOnly Property CheckForNewDB() As Boolean
+            Get
+                Return CType(Me("CheckForNewDB"), Boolean)
+            End Get
+        End Property
     End Class
 End Namespace
 
