@@ -1,13 +1,11 @@
 Imports System.ComponentModel
 Imports RenleTro.Windows.Forms
 Imports RenleTro.Logger
-Imports RenleTro.Database
 Imports System.Security.Cryptography
 Imports System.Management
 Imports System.Runtime.InteropServices
 Imports System.Math
 Imports RenleTro.FTDI
-Imports RenleTro.SpecialCharacters
 Imports System.Net.Mail
 Imports Westwind.Utilities.Configuration
 Imports DevExpress.XtraEditors
@@ -46,15 +44,15 @@ Partial Public Class frmOptions
             Me.cboRG900SerialNumber.Items.Clear()
 
             Dim deviceSerialList As New List(Of FTDI.DeviceInfo)
-            Dim replyStatus1 As FTDI.StatusCode
+            Dim replyStatus As FTDI.StatusCode
             ' Each matching device is added and selected in turn, so with several attached the
             ' last one is selected until LoadSettings applies the saved serial.
-            If FTDIUSBPort.GetDeviceList(deviceSerialList, replyStatus1) Then
+            If FTDIUSBPort.GetDeviceList(deviceSerialList, replyStatus) Then
                 For Each ftdiDevice In deviceSerialList
                     If ftdiDevice.ID = 67348009 Then
-                        'VendorID  =	0403H  
-                        'ProductID = 6010H  
-                        'DeviceID = 04036010H = 67348009
+                        'VendorID  =	0403H
+                        'ProductID = A629H
+                        'DeviceID = 0403A629H = 67348009
                         Me.cboRG900SerialNumber.SelectedIndex = Me.cboRG900SerialNumber.Items.Add(ftdiDevice.SerialNumber)
                     End If
                 Next
@@ -90,11 +88,11 @@ Partial Public Class frmOptions
                     txtNewPassword2.Text = Nothing
                 Else
                     ' The new passwords entered by the user do not match
-                    BigMessageBox.Show("New passwords do not match", "Change Password", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                    BigMessageBox.Show("New passwords do not match", "Change Password", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, 0)
                 End If
             Else
                 ' Not a valid password
-                BigMessageBox.Show("Invalid password", "Change Password", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                BigMessageBox.Show("Invalid password", "Change Password", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, 0)
             End If
 
         Catch ex As Exception
@@ -158,7 +156,7 @@ Partial Public Class frmOptions
             If Me.chkEnableEmailNotifications.Checked Then
                 If Not Me._formValidator.IsControlValid(Me.txtSMTPServerName) Then
                     BigMessageBox.Show("You have to enter a valid SMTP Server Name.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     ' Setting SelectedTab directly leaves lblOptionName and _lastSelectedTab
                     ' unchanged.
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
@@ -167,35 +165,35 @@ Partial Public Class frmOptions
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtSMTPort) Then
                     BigMessageBox.Show("You have to enter a valid SMTP Server Port Value.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtSMTPort.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtEmailUserId) Then
                     BigMessageBox.Show("You have to enter a valid User Id.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtEmailUserId.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtEmailPassword) Then
                     BigMessageBox.Show("You have to enter a valid Password.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtEmailPassword.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtFromAddress) Then
                     BigMessageBox.Show("You have to enter a valid From Address.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtFromAddress.Select()
                     Return False
                 End If
                 If Not Me._formValidator.IsControlValid(Me.txtToAddress) Then
                     BigMessageBox.Show("You have to enter a valid To Address.",
-                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       "Error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
                     tbcPanels.SelectedTab = tbcPanels.TabPages("tabEmailNotification")
                     Me.txtToAddress.Select()
                     Return False
@@ -285,8 +283,8 @@ Partial Public Class frmOptions
                 End If
             Next
             For Each Ctrl In Container.Controls
-                Dim C2 As Control = Me.FindControlByName(Ctrl, ControlName)
-                If C2 IsNot Nothing Then Return C2
+                Dim Found As Control = Me.FindControlByName(Ctrl, ControlName)
+                If Found IsNot Nothing Then Return Found
             Next
             Return Nothing
         Catch ex As Exception
@@ -368,27 +366,27 @@ Partial Public Class frmOptions
             Me.PingSpeedwayHost(Me.txtSpeedwayIPAddressValue.Text)
             Me.btnRFIDPing.Enabled = True
         Catch ex As Exception
-            AppLogger.LogMsg(LogLevel.Errors, "OnScanTimeDown", Me.Text, ex.Message & vbCrLf & ex.ToString)
+            AppLogger.LogMsg(LogLevel.Errors, "OnPingClick", Me.Text, ex.Message & vbCrLf & ex.ToString)
         End Try
     End Sub
 
 
     Private Sub PingSpeedwayHost(ByVal Address As String)
         Try
-            Dim ping1 As New System.Net.NetworkInformation.Ping()
+            Dim ping As New System.Net.NetworkInformation.Ping()
             ' An empty or unresolvable address throws instead of returning a failed status. That
             ' path shows the message to the user and also logs it.
-            Dim pingReply1 As System.Net.NetworkInformation.PingReply = ping1.Send(Address.Trim, 5000)
-            If pingReply1.Status = System.Net.NetworkInformation.IPStatus.Success Then
+            Dim pingReply As System.Net.NetworkInformation.PingReply = ping.Send(Address.Trim, 5000)
+            If pingReply.Status = System.Net.NetworkInformation.IPStatus.Success Then
                 BigMessageBox.Show("Success", "Ping IP Address",
-                                       MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, 0)
             Else
-                BigMessageBox.Show("Ping failed with status " & pingReply1.Status.ToString, "Ping IP Address",
-                                       MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                BigMessageBox.Show("Ping failed with status " & pingReply.Status.ToString, "Ping IP Address",
+                                       MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
             End If
         Catch ex As Exception
             BigMessageBox.Show(ex.Message, "Ping Ip Address",
-                                       MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, CType(0, MessageBoxOptions))
+                                       MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, 0)
             AppLogger.LogMsg(LogLevel.Errors, "PingSpeedwayHost", Me.Text, ex.Message & vbCrLf & ex.ToString)
         End Try
     End Sub
@@ -425,11 +423,11 @@ Partial Public Class frmOptions
         Try
             ' Only CheckBox senders are expected here. Any other sender makes the cast throw,
             ' which is logged.
-            Dim CBox As System.Windows.Forms.CheckBox = CType(sender, System.Windows.Forms.CheckBox)
-            If CBox.Checked Then
-                CBox.Image = My.Resources.CheckSmall
+            Dim checkBox As System.Windows.Forms.CheckBox = CType(sender, System.Windows.Forms.CheckBox)
+            If checkBox.Checked Then
+                checkBox.Image = My.Resources.CheckSmall
             Else
-                CBox.Image = My.Resources.DeleteSmall
+                checkBox.Image = My.Resources.DeleteSmall
             End If
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Errors, "UpdateCheckBoxImage", Me.Text, ex.Message & vbCrLf & ex.ToString)
