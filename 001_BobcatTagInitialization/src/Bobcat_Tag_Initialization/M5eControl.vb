@@ -420,11 +420,10 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
                             Case 3
                                 ' Reading tags
                                 TagReadWorker(500)
-                            ' 258 is WaitHandle.WaitTimeout: nothing was signalled within
-                            ' mWakeupInterval, so the idle time is used to poll the reader
-                            ' temperature. A failed poll disconnects, and the next pass goes back
-                            ' through RunInit to reconnect.
-                            Case 258
+                            ' Nothing was signalled within mWakeupInterval, so the idle time is
+                            ' used to poll the reader temperature. A failed poll disconnects, and
+                            ' the next pass goes back through RunInit to reconnect.
+                            Case Threading.WaitHandle.WaitTimeout
                                 ' Temperature poll
                                 If (mMercuryComm.GetCurrentTemperature(mTempDegreesC) = False) Then
                                     RaiseEvent StatusChange(Me, CtrlState.Faulted)
@@ -570,7 +569,7 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
         End If
 
         ' try and set the 115200 baud rate
-        Dim Bool_setBaudRate As Boolean = False
+        Dim SetupDone As Boolean = False
         If mMercuryComm.IsConnected Then
 
             ' After a successful switch to 115200 the link at the old rate is dropped. The next
@@ -581,23 +580,23 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
                 Exit Sub
             End If
 
-            ' Bool_setBaudRate holds the result of the whole setup chain. Each step runs only if
+            ' SetupDone holds the result of the whole setup chain. Each step runs only if
             ' the previous ones succeeded, and the region is always set to NA.
-            Bool_setBaudRate = mMercuryComm.SetCurrentTagProtocol(CUShort(ProtocolValue.GEN2))
+            SetupDone = mMercuryComm.SetCurrentTagProtocol(CUShort(ProtocolValue.GEN2))
 
-            If Bool_setBaudRate = True Then
-                Bool_setBaudRate = mMercuryComm.SetCurrentRegion(TM.RegionCodes.NA)
+            If SetupDone = True Then
+                SetupDone = mMercuryComm.SetCurrentRegion(TM.RegionCodes.NA)
             End If
 
-            If Bool_setBaudRate = True Then
-                Bool_setBaudRate = mMercuryComm.SetReaderConfiguration(TM.ReaderConfigCode.RF_FAST_SEARCH_MODE, 1)
+            If SetupDone = True Then
+                SetupDone = mMercuryComm.SetReaderConfiguration(TM.ReaderConfigCode.RF_FAST_SEARCH_MODE, 1)
             End If
 
-            If Bool_setBaudRate = True Then
-                Bool_setBaudRate = mMercuryComm.SetReaderConfiguration(TM.ReaderConfigCode.ENABLEPOWERSAVE, 1)
+            If SetupDone = True Then
+                SetupDone = mMercuryComm.SetReaderConfiguration(TM.ReaderConfigCode.ENABLEPOWERSAVE, 1)
             End If
 
-            If Bool_setBaudRate = True Then
+            If SetupDone = True Then
                 RaiseEvent StatusChange(Me, CtrlState.Idle)
                 RaiseEvent ConnectionStatusChanged(True)
                 RaiseEvent ReaderInformationChange(Me, mMercuryComm.ReaderInfo)
@@ -674,17 +673,17 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
         ' BAUD detect
         If String.IsNullOrEmpty(ComPort) = False Then
             For Each baudrate As Integer In BaudRateList
-                Dim NaUSB As RenleTro.FTDI.FTDIUSBConnection
+                Dim UsbConnection As RenleTro.FTDI.FTDIUSBConnection
                 ' A new FTDI connection with 8 data bits, no parity and one stop bit is built for
                 ' each rate tried.
-                NaUSB = New RenleTro.FTDI.FTDIUSBConnection(ComPort, baudrate, RenleTro.FTDI.FTDI.Data_Bits.DATA_BITS_8, RenleTro.FTDI.FTDI.Parity.PARITY_NONE, RenleTro.FTDI.FTDI.Stop_Bits.STOP_BITS_1)
-                mMercuryComm.Connect(CType(NaUSB, RenleTro.Communications.ByteStreamIO))
+                UsbConnection = New RenleTro.FTDI.FTDIUSBConnection(ComPort, baudrate, RenleTro.FTDI.FTDI.Data_Bits.DATA_BITS_8, RenleTro.FTDI.FTDI.Parity.PARITY_NONE, RenleTro.FTDI.FTDI.Stop_Bits.STOP_BITS_1)
+                mMercuryComm.Connect(UsbConnection)
                 If mMercuryComm.IsConnected Then
                     ' ReaderChipIdChange is raised only when the chip ID can be read. A failed
                     ' chip ID read still counts as connected.
                     Dim ChipID As UInteger = 0UI
                     ' We need the chipID to issue a SetBaudRate to the Main Processor
-                    If NaUSB.FTDIStream.GetChipID(ChipID) = True Then
+                    If UsbConnection.FTDIStream.GetChipID(ChipID) = True Then
                         RaiseEvent ReaderChipIdChange(Me, ChipID)
                     End If
                     Baud = CType(baudrate, UInteger)
@@ -757,7 +756,7 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
         ' NOTE THAT THE FOLLOWING CODE HAS NO LOOPING
         ' THIS IS TO BE POLLED BY A TIMER OR SOME WHOLE LOOPED MECHANISM 
 
-        Dim Time8 As Byte
+        Dim TagCount As Byte
         Dim tagList As New List(Of TM.C1G2.RFIDTag)
         Dim returnList As New List(Of TM.C1G2.RFIDTag)
         ' tagList, Upon request, to be filled with tags
@@ -769,11 +768,11 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
             ' The result of the clear is overwritten by the next line, so a failed clear is not
             ' reported.
             bSuccess = mMercuryComm.ClearTagBuffer()                            ' clear the tag buffer of previously read tags
-            bSuccess = mMercuryComm.ReadTagMultiple(Time, Time8)                ' read for a maximum of Time ms
+            bSuccess = mMercuryComm.ReadTagMultiple(Time, TagCount)             ' read for a maximum of Time ms
 
 
             ' GET THE CURRENT TAGS READ INTO A LIST
-            If bSuccess = True AndAlso Time8 > 0 Then ' Time8 is now how many tags were read.
+            If bSuccess = True AndAlso TagCount > 0 Then
                 ' With zero tags nothing is fetched, and an empty list is still raised below.
                 bSuccess = mMercuryComm.GetTagsInBuffer(TM.MetaDataFlags.ALL, tagList)
             End If
@@ -855,7 +854,7 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
     ''' <remarks></remarks>
     Private Function TagWriteWorker(ByVal TagData As UShort(), ByRef WriteBackData As UShort(), ByRef Msg As String) As Boolean
 
-        Dim Time As Byte
+        Dim TagCount As Byte
 
         Try
 
@@ -864,19 +863,18 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
             Msg = Nothing
 
             mMercuryComm.ClearTagBuffer()                            ' clear the tag buffer of previously read tags
-            ' Time receives the number of tags seen during a 500 ms read, not a time.
-            If (mMercuryComm.ReadTagMultiple(500, Time) = False) Then
+            If (mMercuryComm.ReadTagMultiple(500, TagCount) = False) Then
                 ' The read has failed
                 Msg = "No valid connection to controller"
                 Return False
             End If
 
             ' Now check for number of tags
-            If (Time = 0) Then
+            If (TagCount = 0) Then
                 ' Programming requires exactly one tag in the field.
                 Msg = "Could not find a tag"
                 Return False
-            ElseIf (Time > 1) Then
+            ElseIf (TagCount > 1) Then
                 Msg = "Multiple tags on the reader, not supported for programming"
                 Return False
             End If
@@ -958,14 +956,14 @@ Public Class M5eControl : Inherits RenleTro.Threading.ThreadManager
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function DetectUSBReader(ByRef SerialNumber As String) As Boolean
-        Dim F_ftdi As FTDI.FTDI.DeviceInfo = Nothing
+        Dim Device As FTDI.FTDI.DeviceInfo = Nothing
         ' The constant packs 0x0403 in the high 16 bits and 0xA629 in the low 16 bits.
         ' SerialNumber is left unchanged when no device is found.
-        FTDI.FTDIUSBPort.FindByID(&H403A629UI, F_ftdi)     ' USB VID 0x0403, PID 0xA629
-        If (F_ftdi Is Nothing = False) Then
-            SerialNumber = F_ftdi.SerialNumber
+        FTDI.FTDIUSBPort.FindByID(&H403A629UI, Device)     ' USB VID 0x0403, PID 0xA629
+        If Device IsNot Nothing Then
+            SerialNumber = Device.SerialNumber
         End If
-        Return F_ftdi Is Nothing = False
+        Return Device IsNot Nothing
     End Function
 
 
