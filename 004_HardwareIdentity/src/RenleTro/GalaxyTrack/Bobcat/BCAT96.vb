@@ -140,9 +140,7 @@ Namespace RenleTro.GalaxyTrack.Bobcat
                 Return GetEPCField("EXPNumber", 23, 0)
             End Get
             Set(value As ULong)
-                ' These bounds are the literal values of MinEXPNumericValue and
-                ' MaxEXPNumericValue.
-                SetEPCField("EXPNumber", 23, 0, 1, 999999, value)
+                SetEPCField("EXPNumber", 23, 0, MinEXPNumericValue, MaxEXPNumericValue, value)
             End Set
         End Property
 
@@ -271,7 +269,6 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         ''' <returns>True if this <see cref="BCAT96"/> is valid, otherwise False.</returns>
         Public Function IsValid() As Boolean
             Dim Val As Boolean
-            Val = True
             'BCAT-96 Reserved_1 defined
             Val = IsEPCFieldInRange("Reserved_1", 95, 80, 0, 0)
             If Val Then Val = IsEXPNumberValid(GetEPCField("EXPNumber", 23, 0))
@@ -361,7 +358,7 @@ Namespace RenleTro.GalaxyTrack.Bobcat
         Public Shared Function TryConvertTagDataToEPCEncoding(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16()) As EPCEncoding
             Try
                 'Quick (not robust) method follows
-                Dim TagHex As String = Gen2PC.ToString("X4") & "" & ArrayEx.AsString(EPCData, "X4", "")
+                Dim TagHex As String = Gen2PC.ToString("X4") & ArrayEx.AsString(EPCData, "X4", "")
                 'Always return a null/Nothing instance on failure (return value).
                 Dim Encoding As EPCEncoding = Nothing
                 EPCEncodingFactory.TryParseHex(TagHex, Encoding)
@@ -408,14 +405,9 @@ Namespace RenleTro.GalaxyTrack.Bobcat
                 Dim MinMogulTime As UShort = CUShort(CShort(Values(4)))
                 Dim MaxMogulTime As UShort = CUShort(CShort(Values(5)))
                 Dim MogulLoopCnt As UShort = CUShort(CShort(Values(6)))
-                Try
-                    ' The constructor takes the fields in reverse of their URI order: loop count
-                    ' first and EXP number last, with each Max before its Min.
-                    Dim Tag As New BCAT96(FilterValue, MogulLoopCnt, MaxMogulTime, MinMogulTime, MaxRCTime, MinRCTime, ExpNumber)
-                    Return Tag
-                Catch ex As Exception
-                    Throw ex
-                End Try
+                ' The constructor takes the fields in reverse of their URI order: loop count
+                ' first and EXP number last, with each Max before its Min.
+                Return New BCAT96(FilterValue, MogulLoopCnt, MaxMogulTime, MinMogulTime, MaxRCTime, MinRCTime, ExpNumber)
             Else
                 ' A URI that does not match the full pattern is reported with the scheme name and
                 ' the URI as given after prefixing.

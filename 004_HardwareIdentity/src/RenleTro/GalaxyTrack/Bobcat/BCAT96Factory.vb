@@ -55,10 +55,10 @@ Namespace RenleTro.GalaxyTrack.Bobcat
             ' A PC with the wrong word count, a cleared NSI toggle or an AFI outside 8-10 yields
             ' Nothing.
             If Not BCAT96.IsValidGen2PC(Gen2PC) Then Return Nothing
-            Dim g = New BCAT96(Gen2PC, EPCData)
+            Dim Tag = New BCAT96(Gen2PC, EPCData)
             'Test the constructed object to ensure it is valid
-            If Not g.IsValid Then g = Nothing
-            Return g
+            If Not Tag.IsValid Then Tag = Nothing
+            Return Tag
         End Function
 
         ''' <summary>Create a <see cref="BCAT96"/> object from the given URI string.</summary>

@@ -204,12 +204,12 @@ Public Class DatabaseLookup
 
         MoldMasterList = New List(Of MoldMasterRecord)
         Dim cmdText As String = String.Format("SELECT * FROM MoldMaster WHERE PartNbrSO={0}", SOPartNumber)
-        ' The flag means "opened by this method". A connection the caller opened is left open.
-        Dim isConnectionClosed As Boolean = False
+        ' A connection the caller opened is left open.
+        Dim isConnectionOpenedHere As Boolean = False
         Try
             If Connection.State = ConnectionState.Closed Then
                 Connection.Open()
-                isConnectionClosed = True
+                isConnectionOpenedHere = True
             End If
 
             Dim MoldMasterCommand As IDbCommand = Connection.CreateCommand()
@@ -241,7 +241,7 @@ Public Class DatabaseLookup
         Catch ex As Exception
             AppLogger.LogMsg(Logger.LogLevel.Error, "Error in _GetMoldMasterRecordsBySO: {0}", ex)
         Finally
-            If isConnectionClosed = True Then
+            If isConnectionOpenedHere = True Then
                 Connection.Close()
             End If
         End Try
@@ -254,11 +254,11 @@ Public Class DatabaseLookup
         ' Nothing.
         RoutingMasterRec = Nothing
         Dim cmdText As String = String.Format("SELECT * FROM RoutingMaster WHERE PartNbrRouting={0}", RoutingPartNumber)
-        Dim isConnectionClosed As Boolean = False
+        Dim isConnectionOpenedHere As Boolean = False
         Try
             If Connection.State = ConnectionState.Closed Then
                 Connection.Open()
-                isConnectionClosed = True
+                isConnectionOpenedHere = True
             End If
 
             Dim RoutingMasterCommand As IDbCommand = Connection.CreateCommand()
@@ -278,9 +278,9 @@ Public Class DatabaseLookup
                 End If
             End Using
         Catch ex As Exception
-            AppLogger.LogMsg(Logger.LogLevel.Error, "Error in _GetMoldMasterRecordsBySO: {0}", ex)
+            AppLogger.LogMsg(Logger.LogLevel.Error, "Error in _GetRoutingMasterRecordByRoutingPart: {0}", ex)
         Finally
-            If isConnectionClosed = True Then
+            If isConnectionOpenedHere = True Then
                 Connection.Close()
             End If
         End Try
@@ -293,11 +293,11 @@ Public Class DatabaseLookup
         ColorsList = New List(Of ColorsRecord)
         ' ColorCode is the primary key, so the list comes back sorted with no duplicate codes.
         Dim cmdText As String = "SELECT * FROM Colors ORDER BY ColorCode"
-        Dim isConnectionClosed As Boolean = False
+        Dim isConnectionOpenedHere As Boolean = False
         Try
             If Connection.State = ConnectionState.Closed Then
                 Connection.Open()
-                isConnectionClosed = True
+                isConnectionOpenedHere = True
             End If
 
             Dim ColorsCommand As IDbCommand = Connection.CreateCommand()
@@ -320,7 +320,7 @@ Public Class DatabaseLookup
             AppLogger.LogMsg(Logger.LogLevel.Error, "Error in GetColorsList: {0}", ex)
 
         Finally
-            If isConnectionClosed = True Then
+            If isConnectionOpenedHere = True Then
                 Connection.Close()
             End If
         End Try
@@ -365,8 +365,8 @@ Public Class DatabaseLookup
     End Function
     Public Function GetColumnNames(ByVal Connection As IDbConnection, _
                                 ByVal TableName As String, _
-                                ByRef ColumNames As List(Of String)) As Boolean
-        ColumNames = Nothing
+                                ByRef ColumnNames As List(Of String)) As Boolean
+        ColumnNames = Nothing
         Dim BolNewConnection As Boolean = False
         Try
             If Connection.State = ConnectionState.Closed Then
@@ -374,7 +374,7 @@ Public Class DatabaseLookup
                 BolNewConnection = True
             End If
 
-            ColumNames = New List(Of String)
+            ColumnNames = New List(Of String)
 
             Dim CmdGetColumnName As IDbCommand = Connection.CreateCommand()
             CmdGetColumnName.CommandText = "SELECT column_name FROM information_schema.columns WHERE table_name=@TableName"
@@ -383,12 +383,12 @@ Public Class DatabaseLookup
             ' A Nothing table name is sent as an empty string instead of a null parameter value.
             TableNameParam.Value = If(TableName, String.Empty)
             CmdGetColumnName.Parameters.Add(TableNameParam)
-            Dim rdrGetTableName As IDataReader = CmdGetColumnName.ExecuteReader
+            Dim rdrGetColumnName As IDataReader = CmdGetColumnName.ExecuteReader
 
-            While (rdrGetTableName.Read)
-                ColumNames.Add(SqlConnectionManager.GetStringValue(rdrGetTableName("column_name"), "", True))
+            While (rdrGetColumnName.Read)
+                ColumnNames.Add(SqlConnectionManager.GetStringValue(rdrGetColumnName("column_name"), "", True))
             End While
-            rdrGetTableName.Close()
+            rdrGetColumnName.Close()
             Return True
 
         Catch ex As Exception
