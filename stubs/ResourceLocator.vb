@@ -1,4 +1,4 @@
-' Stand-in for the hidden type table of 002 LicenseValidation (ResourceLocator), which the
+' Stand-in for the hidden type table of LicenseValidation (ResourceLocator), which the
 ' source does not hold: a type handle is resolved for real from a metadata token of the
 ' calling assembly's module.
 Imports System.Reflection

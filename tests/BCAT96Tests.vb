@@ -1,7 +1,7 @@
 Imports RenleTro.GalaxyTrack.Bobcat
 Imports RenleTro.RFID.EPCglobal.TDS
 
-' J9: the BCAT-96 tag library (004 RenleTro.GalaxyTrack.Bobcat).
+' The BCAT-96 tag library (RenleTro.GalaxyTrack.Bobcat).
 Public Class BCAT96Tests
 
     Public Sub New()

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 Imports Bobcat_Tag_Initialization
 
-' The licence check (J2) and the types it protects: no licence exists here, so every check refuses.
+' The licence check and the types it protects: no licence exists here, so every check refuses.
 Public Class LicenceTests
 
     <Fact>

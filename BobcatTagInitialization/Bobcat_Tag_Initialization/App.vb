@@ -28,7 +28,6 @@ Public Class AppConfig
 
 
     Public Sub New()
-        InstalledResourceCode = String.Empty
         ' Defaults are set before any load.
         Me.SetDefaults()
     End Sub

@@ -1,4 +1,4 @@
-' Stand-in for the hidden string table of 002 LicenseValidation (StringCrypto.CryptoFactory),
+' Stand-in for the hidden string table of LicenseValidation (StringCrypto.CryptoFactory),
 ' which the source does not hold: decodes nothing. Every string lookup gives String.Empty;
 ' the hash and cipher factories hand out real algorithms.
 Imports System.Security.Cryptography

@@ -21,7 +21,7 @@ Namespace My.Resources
         '''  Returns the cached ResourceManager instance used by this class.
         '''</summary>
         <Global.System.ComponentModel.EditorBrowsableAttribute(Global.System.ComponentModel.EditorBrowsableState.Advanced)> _
-        Friend ReadOnly Property ResourceLookup() As Global.System.Resources.ResourceManager
+        Friend ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
                     Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("Bobcat_Tag_Initialization.Resources", GetType(Resources).Assembly)
@@ -50,7 +50,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property _112_LeftArrowLong_Blue_32x32_72() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("_112_LeftArrowLong_Blue_32x32_72", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("_112_LeftArrowLong_Blue_32x32_72", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -60,7 +60,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property _error() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("error", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("error", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -70,7 +70,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property StopIcon() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("stop", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("stop", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -80,7 +80,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property CheckSmall() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("CheckSmall", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("CheckSmall", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -90,7 +90,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property DeleteSmall() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("DeleteSmall", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("DeleteSmall", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -100,7 +100,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property document_ok() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("document_ok", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("document_ok", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -110,7 +110,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property folder() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("folder", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("folder", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -120,7 +120,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property keyboard_key() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("keyboard_key", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("keyboard_key", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -130,7 +130,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property navigate_down() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("navigate_down", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("navigate_down", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -140,7 +140,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property RenleTro() As System.Drawing.Icon
             Get
-                Dim obj As Object = ResourceLookup.GetObject("RenleTro", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("RenleTro", resourceCulture)
                 Return CType(obj, System.Drawing.Icon)
             End Get
         End Property
@@ -150,7 +150,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property refresh() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceLookup.GetObject("refresh", resourceCulture)
+                Dim obj As Object = ResourceManager.GetObject("refresh", resourceCulture)
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
