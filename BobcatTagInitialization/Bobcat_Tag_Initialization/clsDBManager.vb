@@ -23,7 +23,7 @@ Public Class clsDBManager
     ''' fresh database is created.
     ''' </summary>
     Private Shared mDBCreatePath As String = cSDBNAME
-    Private Shared mDBSourcePath As String   'Path to the file holding the database version number.
+    Private Shared mDBVersionFilePath As String
     Private mCreatedDB As Boolean = False
 
     Private Const cSQLCREATEEXPNUMBERS As String = "CREATE TABLE EXPNumbers ( [ExpNumber] [nvarchar](10) PRIMARY KEY NOT NULL, [TimeStamp] [datetime] NOT NULL )"
@@ -51,7 +51,7 @@ Public Class clsDBManager
             mConnectionString = If(pConnectionString, "Data Source=" & cSDBNAME)
             mConnection = New SqlCeConnection(mConnectionString)
             ' CheckDBVersion reads the first line of this file as the stored database version.
-            mDBSourcePath = Path.Combine(mDBDirectory, "Bobcat_Tag_Init.sdf")
+            mDBVersionFilePath = Path.Combine(mDBDirectory, "Bobcat_Tag_Init.sdf")
 
             CheckDBVersion()
         Catch ex As Exception
@@ -96,8 +96,8 @@ Public Class clsDBManager
 
             ' A missing version file counts as "None", and that is the only case that rebuilds the
             ' database.
-            If System.IO.File.Exists(mDBSourcePath) Then
-                Using dbStrm2 As StreamReader = New StreamReader(mDBSourcePath)
+            If System.IO.File.Exists(mDBVersionFilePath) Then
+                Using dbStrm2 As StreamReader = New StreamReader(mDBVersionFilePath)
                     storedDBVersion = dbStrm2.ReadLine()
                 End Using
             Else
@@ -115,7 +115,7 @@ Public Class clsDBManager
 
                 ' storedDBVersion is always "None" in this branch, so the backup is
                 ' EXP_Numbers.VNone.sdf in the version file's folder.
-                Dim lastDBFileName As String = Path.Combine(Path.GetDirectoryName(mDBSourcePath), String.Format("EXP_Numbers.V{0}.sdf", storedDBVersion))
+                Dim lastDBFileName As String = Path.Combine(Path.GetDirectoryName(mDBVersionFilePath), String.Format("EXP_Numbers.V{0}.sdf", storedDBVersion))
 
                 If File.Exists(mDBCreatePath) Then
                     ' Each rebuild overwrites the previous backup, so only the latest one is kept.
@@ -129,7 +129,7 @@ Public Class clsDBManager
                 CreateDB()
 
                 'Set the DB file's version number.
-                SetDBFileVersionNum(mDBSourcePath)
+                SetDBFileVersionNum(mDBVersionFilePath)
                 AppLogger.LogMsgUncond(LogLevel.Info, "Database has been reset for use. {0} ver:{1} to ver:{2}", cSDBNAME, storedDBVersion, cSDBVER)
             End If
         End If
@@ -141,7 +141,7 @@ Public Class clsDBManager
     ''' </summary>
     Private Sub SetDBFileVersionNum(ByVal dbFilePath As String)
         'Write the DB version number to the DB text file.
-        Using dbStrm As StreamWriter = New StreamWriter(mDBSourcePath, False, Encoding.UTF8)
+        Using dbStrm As StreamWriter = New StreamWriter(mDBVersionFilePath, False, Encoding.UTF8)
             dbStrm.WriteLine(cSDBVER)
         End Using
     End Sub

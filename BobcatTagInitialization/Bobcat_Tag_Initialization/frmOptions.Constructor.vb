@@ -2,11 +2,10 @@ Namespace Bobcat_Tag_Initialization
 Partial Public Class frmOptions
     Inherits System.Windows.Forms.Form
 
-    Private _isInitializing As Boolean = False
+    Private _isViewOnly As Boolean = False
 
     ''' <summary>
-    ''' Builds the dialog. The ViewOnly argument is stored only in _isInitializing, so any code that
-    ''' tests that field is testing the view-only choice.
+    ''' Builds the dialog. The ViewOnly argument is kept in _isViewOnly.
     ''' </summary>
     Public Sub New(ViewOnly As Boolean)
 
@@ -14,7 +13,7 @@ Partial Public Class frmOptions
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        _isInitializing = ViewOnly
+        _isViewOnly = ViewOnly
         ' The test connection button starts hidden for every caller, whether or not the dialog is
         ' view-only.
         btnTestConnection.Visible = False

@@ -30,8 +30,8 @@ Partial Public Class frmOptions
         Try
             Dim ctrlTab As Control
             For Each ctrlTab In tbcPanels.TabPages
-                ' Pages are disabled while _isInitializing is True and enabled otherwise.
-                ctrlTab.Enabled = Not _isInitializing
+                ' Pages are disabled while _isViewOnly is True and enabled otherwise.
+                ctrlTab.Enabled = Not _isViewOnly
             Next
 
             ' Cleared so the first ActivateTab call does not treat the tab as already shown and
