@@ -141,7 +141,7 @@ Public Class clsDBManager
     ''' </summary>
     Private Sub SetDBFileVersionNum(ByVal dbFilePath As String)
         'Write the DB version number to the DB text file.
-        Using dbStrm As StreamWriter = New StreamWriter(mDBVersionFilePath, False, Encoding.UTF8)
+        Using dbStrm As StreamWriter = New StreamWriter(dbFilePath, False, Encoding.UTF8)
             dbStrm.WriteLine(cSDBVER)
         End Using
     End Sub
